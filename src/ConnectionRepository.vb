@@ -655,7 +655,7 @@ Class ConnectionRepository
         Try
 
             ' Execute the update statement passing the parameters
-            returnCode = database.ExecuteNonQueryWithParameters(Me._applicationDatabaseName, writer.ToString, items)
+            returnCode = database.ExecuteWithParameters(Me._applicationDatabaseName, writer.ToString, items)
 
         Catch ex As Exception
             LogMessage(databaseConnection.KEY, StringResolver.GetString(17747), StringResolver.GetString(12001), StringResolver.GetString(8486), StringResolver.GetString(11952), ex.Message, ex.StackTrace)
@@ -736,7 +736,7 @@ Class ConnectionRepository
         writer.Append(StringResolver.GetString(8526))
 
         Try
-            value = database.ExecuteScalar(Me._applicationDatabaseName, writer.ToString.Trim)
+            value = database.QueryScalarWithParameters(Me._applicationDatabaseName, writer.ToString.Trim, Nothing)
             ' Convert.ToInt32 turns Nothing into 0 and throws on DBNull. An empty scalar result
             ' therefore gives key 0 with a return of 0, while a DBNull value is logged and returns
             ' -1.

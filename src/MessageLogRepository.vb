@@ -132,7 +132,7 @@ Friend Class MessageLogRepository
             'Execute SQL select statement and retrieve the scalar value.
             'This passes through the module method and message type code if they
             'where entered.
-            parameterValue = messageLogAccessObj.ExecuteScalarWithParameters(logConnectionString, sbSQLSelectStatement.ToString.Trim, _
+            parameterValue = messageLogAccessObj.QueryScalarWithParameters(logConnectionString, sbSQLSelectStatement.ToString.Trim, _
                                      alParameterArrayList)
 
             ' A Nothing scalar fails at ToString, and non-numeric text fails in Convert.ToInt32.
@@ -462,7 +462,7 @@ Friend Class MessageLogRepository
         Try
             ' The affected-row count is not checked. Any statement that does not throw returns 0,
             ' including one that affects no rows.
-            returnValue = messageLogStructAccessObj.ExecuteNonQuery(logConnectionString, sqlStatement)
+            returnValue = messageLogStructAccessObj.ExecuteWithParameters(logConnectionString, sqlStatement, Nothing)
 
         Catch ex As Exception
             messageLogStructObj.MESSAGE_TYPE_CODE = StringResolver.GetString(17747)
@@ -614,7 +614,7 @@ Friend Class MessageLogRepository
 
         Try
             'Execute SQL insert statement, passing through a structure and parameters.
-            returnValue = messageLogStructAccessObj.ExecuteNonQueryWithParameters(logConnectionString, sbSQLInsertStatement.ToString, _
+            returnValue = messageLogStructAccessObj.ExecuteWithParameters(logConnectionString, sbSQLInsertStatement.ToString, _
                                                alParameterArrayList)
 
         Catch ex As Exception

@@ -453,7 +453,7 @@ Public Function WriteErrorLog() As Integer
     mySqlString = StringResolver.GetString(86815)
 
     Try
-        myResult = myConnection.ExecuteNonQuery(m_sort_column, mySqlString)
+        myResult = myConnection.ExecuteWithParameters(m_sort_column, mySqlString, Nothing)
         Return 0
 
     Catch ex
@@ -512,7 +512,7 @@ Public Function RemoveEntries(ByVal p_DatabaseConnectionKey As Integer) As Integ
     myParametersCollection.Add(myParameters)
 
     Try
-        myResult = myConnection.ExecuteNonQueryWithParameters(m_sort_column, mySqlString, myParametersCollection)
+        myResult = myConnection.ExecuteWithParameters(m_sort_column, mySqlString, myParametersCollection)
         Return 0
 
     Catch ex
@@ -643,7 +643,7 @@ Public Function InsertMessage(ByVal p_MessageLog As SQLServer.SourceControl.Stru
     myParametersCollection.Add(myParameters)
 
     Try
-        myResult = myConnection.ExecuteNonQueryWithParameters(m_sort_column, mySqlCeCommand.ToString, myParametersCollection)
+        myResult = myConnection.ExecuteWithParameters(m_sort_column, mySqlCeCommand.ToString, myParametersCollection)
         Return True
 
     Catch ex

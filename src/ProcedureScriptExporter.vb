@@ -12,6 +12,17 @@ Imports SQLServer.SourceControl.Structures.SMO
 ''' </summary>
 Class ProcedureScriptExporter
     Private co As String = ""
+    Private Const CQ_BACKSLASH As String = "\"
+    ' The WINDOWS_AUTHENTICATION flag value that selects a SQL Server login below.
+    Private Const AUTHENTICATION_TYPE_WINDOWS As String = "N"
+    Private Const CC_STORED_PROCEDURE As String = "STORED PROCEDURE"
+    Private Const CM_SMO_CHANGE_SINCE_SYNC As String = "Counting the stored procedures changed since the last sync failed."
+    Private Const CM_SMO_STOREDPROCEDURES As String = "Scripting the changed stored procedures failed."
+    Private Const CM_SMO_OBJECTS As String = "GetModifiedProcedureScripts"
+    Private Const CS_DA As String = "ProcedureScriptExporter"
+    ' The error message type and the type tag of a repository's database, as the other loggers use.
+    Private ReadOnly PROCESS_ERROR As String = StringResolver.GetString(17747)
+    Private ReadOnly MESSAGE_LOG_TABLE As String = StringResolver.GetString(19666)
     Sub New(ByVal coConnectionString As String)
         co = coConnectionString
     End Sub

@@ -14,6 +14,17 @@ Friend Class RepositoryCreator
     ''' entries use the same database.
     ''' </summary>
     Private mDBServerIPAddress As String = ""
+
+    ' The repositories table of the application database (Data/ApplicationDatabase.sql), its
+    ' columns, and the extension of each repository's own database file.
+    Private Const ksSQL_IdentifierOrKeyword_Repositories As String = "Repositories"
+    Private Const ksSQL_IdentifierOrKeyword_Column_KEY As String = "KEY"
+    Private Const ksSQL_IdentifierOrKeyword_Column_REPOSITORY_NAME As String = "REPOSITORY_NAME"
+    Private Const ksSQL_IdentifierOrKeyword_Column_REPOSITORY_DESCRIPTION As String = "REPOSITORY_DESCRIPTION"
+    Private Const ksSQL_IdentifierOrKeyword_Column_REPOSITORY_PASSWORD As String = "REPOSITORY_PASSWORD"
+    Private Const ksSQL_IdentifierOrKeyword_Column_REPOSITORY_DIRECTORY_PATH As String = "REPOSITORY_DIRECTORY_PATH"
+    Private Const ksSQL_IdentifierOrKeyword_Column_REPOSITORY_CONNECTION_STRING As String = "REPOSITORY_CONNECTION_STRING"
+    Private Const ksApplicationDatabaseExtension As String = ".sdf"
 #End Region
 
 #Region "Constructors / Destructors"
@@ -223,7 +234,7 @@ Friend Class RepositoryCreator
         objArguments.Add(objValue5)
 
         Try
-            intReturnCode = _aclsData.ExecuteParameterQuery(mDBServerIPAddress, strSQL.ToString, objArguments)
+            intReturnCode = _aclsData.ExecuteWithParameters(mDBServerIPAddress, strSQL.ToString, objArguments)
 
         Catch ex As Exception
             ' Removes a database file left over for this repository when the insert fails. The
@@ -303,7 +314,7 @@ Friend Class RepositoryCreator
         objStoredProcParams.Add(objStoredProcParam)
 
         Try
-            intReturnValue = _aclsData.ExecuteParameterQuery(mDBServerIPAddress, strSQL.ToString, objStoredProcParams)
+            intReturnValue = _aclsData.ExecuteWithParameters(mDBServerIPAddress, strSQL.ToString, objStoredProcParams)
 
         Catch ex As Exception
             logError("SourceControl.Repository", "modify", "Exception", "General", ex.Message, ex.StackTrace)
@@ -340,7 +351,7 @@ Friend Class RepositoryCreator
         objStoredProcParams.Add(objStoredProcParam)
 
         Try
-            _aclsData.ExecuteParameterQuery(mDBServerIPAddress, strSQL.ToString, objStoredProcParams)
+            _aclsData.ExecuteWithParameters(mDBServerIPAddress, strSQL.ToString, objStoredProcParams)
 
         Catch ex As Exception
             logError("SourceControl.Repository", "delete", "Exception", "General", ex.Message, ex.StackTrace)

@@ -294,7 +294,7 @@ Friend Class RepositoryDatabase
             Try
                 script = record.Description
 
-                dataAccess.ajv(pRepositoryDefinition.REPOSITORY_CONNECTION_STRING, script)
+                dataAccess.ExecuteWithParameters(pRepositoryDefinition.REPOSITORY_CONNECTION_STRING, script, Nothing)
 
                 ' LoadItems assigns a new list on success, so items of the previous object are not
                 ' run again.
@@ -403,7 +403,7 @@ Friend Class RepositoryDatabase
             Try
                 script = item.Label
 
-                result = dataAccess.ajv(pRepositoryDefinition.REPOSITORY_CONNECTION_STRING.Trim, script)
+                result = dataAccess.ExecuteWithParameters(pRepositoryDefinition.REPOSITORY_CONNECTION_STRING.Trim, script, Nothing)
                 counter += 1
 
                 WriteLog(0, StringResolver.GetString(17745),

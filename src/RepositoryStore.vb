@@ -315,7 +315,7 @@ Friend Class RepositoryStore
 		sql.Append(StringResolver.GetString(4403))
 		sql.Append(StringResolver.GetString(5850))
 		Try
-			recordsAffected = dataAccess.ExecuteNonQuery(Me._connectionString, sql.ToString())
+			recordsAffected = dataAccess.ExecuteWithParameters(Me._connectionString, sql.ToString(), Nothing)
 		Catch exception As Exception
 			Call Me.LogError(StringResolver.GetString(17747), StringResolver.GetString(5386), StringResolver.GetString(4110), StringResolver.GetString(6872), exception.Message, exception.StackTrace)
 			Return -1
@@ -358,7 +358,7 @@ Friend Class RepositoryStore
 		countSql.Append(StringResolver.GetString(4504))
 		countSql.Append(StringResolver.GetString(6893))
 		Try
-			objects = dataAccess.ExecuteScalar(Me._connectionString.Trim(), countSql.ToString().Trim())
+			objects = dataAccess.QueryScalarWithParameters(Me._connectionString.Trim(), countSql.ToString().Trim(), Nothing)
 			' A Nothing scalar or a non-numeric result throws here. It is logged like a query
 			' failure and returns -1, and no insert is tried.
 			records = Convert.ToInt32(objects.ToString().Trim())
@@ -398,7 +398,7 @@ Friend Class RepositoryStore
 		sqlCeParameters.Add(sqlCeParameter2)
 
 		Try
-			result = dataAccess.ExecuteNonQuery(Me._connectionString.Trim(), sql.ToString(), sqlCeParameters)
+			result = dataAccess.ExecuteWithParameters(Me._connectionString.Trim(), sql.ToString(), sqlCeParameters)
 		Catch exception As Exception
 			Call Me.LogError(StringResolver.GetString(17747), StringResolver.GetString(6666), StringResolver.GetString(4110), StringResolver.GetString(6769), exception.Message, exception.StackTrace)
 			Return -1

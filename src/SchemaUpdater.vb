@@ -87,7 +87,7 @@ Friend Class SchemaUpdater
         Try
 
             'Get most recent creation date.
-            lobjResult = lclsSqlDatabaseOperations.select_MostRecentSqlScript(mstrConnectionString, lstrSql.ToString().Trim(), lalstParameters)
+            lobjResult = lclsSqlDatabaseOperations.QueryScalarWithParameters(mstrConnectionString, lstrSql.ToString().Trim(), lalstParameters)
 
             'Verify there is data, if not return -2.
             If lobjResult.Equals(DBNull.Value) = False Then

@@ -66,7 +66,7 @@ Friend Class ScriptDeployer3
 
         Try
 
-            scalarValue = objectDataAccess.GetScalarValue(innerDbFilename, sqlToExec.ToString.Trim, inputParameters)
+            scalarValue = objectDataAccess.QueryScalarWithParameters(innerDbFilename, sqlToExec.ToString.Trim, inputParameters)
             ' A DBNull result means no date is stored for this database and module. It returns -2
             ' and leaves lastUpdateDate unchanged.
             If scalarValue.Equals(DBNull.Value) = False Then

@@ -65,7 +65,7 @@ Friend Class ScriptExecutor
         SQLParameters.Add(SQLParameter)
 
         Try
-            ReturnString = l_MODULE_REVISION_HISTORY_DAL.ExecuteScalar(_engineRHCSN, SQLQuery.ToString.Trim, SQLParameters)
+            ReturnString = l_MODULE_REVISION_HISTORY_DAL.QueryScalarWithParameters(_engineRHCSN, SQLQuery.ToString.Trim, SQLParameters)
 
             ' Any non-null scalar must convert to a date. A value that can't convert throws and
             ' ends in the -1 path below.

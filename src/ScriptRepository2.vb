@@ -64,7 +64,7 @@ Friend Class ScriptRepository2
         Dim currentResult As Object = Nothing
 
         Try
-            currentResult = currentFwkDataAccess.ajt(Me.connectionString, currentCommand.ToString.Trim, currentParameters)
+            currentResult = currentFwkDataAccess.QueryScalarWithParameters(Me.connectionString, currentCommand.ToString.Trim, currentParameters)
             ' Returns 0 and sets pCreationDate only when a value comes back. If the query yields
             ' DBNull, -2 is returned and pCreationDate keeps whatever the caller passed in. If the
             ' call returns Nothing, the Equals call throws, and the catch logs it and returns -1.

@@ -80,7 +80,7 @@ Friend Class ScriptRunner
 		Try
 
 			' Get object
-			lobjReturn = lclsDataAccess.ajt(mstrConnectionString, lstrSQLStatement.ToString.Trim, larrParams)
+			lobjReturn = lclsDataAccess.QueryScalarWithParameters(mstrConnectionString, lstrSQLStatement.ToString.Trim, larrParams)
 
 			' Success returns 0, no stored date returns -2, and any exception returns -1. If the
 			' call returns Nothing, Equals throws and the Catch returns -1 rather than -2.

@@ -110,6 +110,41 @@ Class SqlCeDataAccess
     End Function
 
     ''' <summary>
+    ''' Returns the first column of the first row, or Nothing when the query gives no rows. The
+    ''' reader closes the connection it opened. If pSqlState is Nothing, the query runs with no
+    ''' parameters.
+    ''' </summary>
+    Public Function QueryScalarWithParameters(ByVal pDBPath As String, ByVal pSQL As String, ByRef pSqlState As ArrayList) As Object
+        Dim vrtn As Object = Nothing
+        Dim vreader As SqlCeDataReader = QueryReaderWithParameters(pDBPath, pSQL, pSqlState)
+
+        Try
+            If vreader.Read() Then
+                vrtn = vreader(0)
+            End If
+        Finally
+            vreader.Close()
+        End Try
+
+        Return vrtn
+    End Function
+
+    ''' <summary>
+    ''' Runs one statement on its own connection, outside any caller's transaction, and returns the
+    ''' number of rows affected. If parSQL is Nothing, it runs with no parameters.
+    ''' </summary>
+    Public Function ExecuteWithParameters(ByVal pDBPath As String, ByVal pSQL As String, ByRef parSQL As ArrayList) As Integer
+        Dim vconn As SqlCeConnection = CreateConnection(pDBPath)
+
+        Try
+            Return ExecuteNonQueryWithParameters(vconn, Nothing, pSQL, parSQL)
+        Finally
+            vconn.Close()
+            vconn.Dispose()
+        End Try
+    End Function
+
+    ''' <summary>
     ''' pConn must already be open. pTrans ties the command to the caller's transaction, so nothing
     ''' is committed here.
     ''' </summary>

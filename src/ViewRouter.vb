@@ -42,36 +42,36 @@ Friend Class ViewRouter
                 ' an unlisted name is left untouched without any error.
                 windowName = mWindow.Name.ToString.Trim
                 Select Case windowName
-                    Case "Window1"
+                    Case "About"
                         ApplyThemeSwitcher(PropertyName)
-                    Case "Window2"
+                    Case "ExpandedScriptDisplay"
                         ApplyBorderStyler(PropertyName)
-                    Case "Window3"
+                    Case "MainWindow"
                         ApplyThemeSwitcher2(PropertyName)
                 End Select
             Case "PAGE"
                 pageName = mPage.Name.ToString.Trim
                 Select Case pageName
-                    Case "Page1"
+                    Case "ApplicationError"
                         ApplyThemeStyler(PropertyName)
-                    Case "Page2"
+                    Case "ApplicationMessageLog"
                         ApplyLayoutStyler(PropertyName)
-                    Case "Page3"
+                    Case "ClearRepository"
                         ApplyThemeApplier(PropertyName)
-                    Case "Page4"
+                    Case "EditRepository"
                         ApplyControlStyler(PropertyName)
-                    Case "Page5"
+                    Case "EditRepositoryDatabaseConnections"
                         ApplyPageRefresh(PropertyName)
-                    Case "Page6"
+                    Case "ExportDatabaseObjects"
                         ApplyThemeApplier2(PropertyName)
-                    Case "Page7"
+                    Case "ImportDatabaseObjects"
                         ApplyThemeApplier3(PropertyName)
-                    Case "Page8"
+                    Case "Options"
                         ApplyThemeApplier4(PropertyName)
-                    Case "Page9"
+                    Case "RepositoryMessageLog"
                         ApplyThemeApplier5(PropertyName)
-                    Case "Page10"
-                        ' Page10 must contain the controls ThemeApplier6 looks up by name, or
+                    Case "SetRepository"
+                        ' SetRepository must contain the controls ThemeApplier6 looks up by name, or
                         ' applying the theme throws.
                         ApplyThemeApplier6(PropertyName)
                 End Select
@@ -120,7 +120,7 @@ Friend Class ViewRouter
 
     Private Sub ApplyPageRefresh(propertyName As String)
         Dim action As New PageRefreshAction(mPage)
-        action.Refresh(propertyName)
+        action.ApplyTheme(propertyName)
     End Sub
 
     Private Sub ApplyThemeApplier2(propertyName As String)

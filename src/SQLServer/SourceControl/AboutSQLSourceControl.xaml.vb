@@ -23,7 +23,7 @@ Partial Public Class AboutWindow
         Dim license As Infralution.Licensing.WPF.AuthenticatedLicense
         Dim provider As Infralution.Licensing.WPF.AuthenticatedLicenseProvider
         Dim powerUtilitiesPackageValidation As SettingsStore
-        provider = New Infralution.Licensing.WPF.AuthenticatedLicenseProvider("00000000-0000-0000-0000-000000000000", encryptedLicenseParameters)
+        provider = New Infralution.Licensing.WPF.AuthenticatedLicenseProvider(encryptedLicenseParameters, "00000000-0000-0000-0000-000000000000")
         powerUtilitiesPackageValidation = New SettingsStore
         ' Routing runs before the version and license labels are filled, so it uses only the saved
         ' settings and not the license result below.

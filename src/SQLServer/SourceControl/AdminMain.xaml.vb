@@ -74,61 +74,61 @@ Public Class ShellWindow
     Private Sub mnuEditRepository_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuEditRepository.Click
 
         'Load the UI to allow the end user to edit the current repository being used
-        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("Forms/RepositoryManagement/EditRepositoryUI.xaml", UriKind.Relative))
+        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("/SQLServer/SourceControl/Repositories.xaml", UriKind.Relative))
 
     End Sub
 
     Private Sub mnuSetRepository_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuSetRepository.Click
 
         'Load the UI to allow the end user to set which repository to use
-        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("Forms/RepositoryManagement/SetRepositoryUI.xaml", UriKind.Relative))
+        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("/SQLServer/SourceControl/RepositorySelectionPage.xaml", UriKind.Relative))
 
     End Sub
 
     Private Sub mnuEditRepositoryDatabaseConnections_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuEditRepositoryDatabaseConnections.Click
 
         'Load the UI to allow the end user to edit the current database connections the repository is using
-        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("Forms/RepositoryManagement/EditDatabaseConnectionsUI.xaml", UriKind.Relative))
+        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("/SQLServer/SourceControl/EditRepositoryDatabaseConnections.xaml", UriKind.Relative))
 
     End Sub
 
     Private Sub mnuClearRepository_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuClearRepository.Click
 
         'Load the UI to allow the end user to clear the repository of all data, if that is what is wanted
-        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("Forms/RepositoryManagement/ClearRepositoryUI.xaml", UriKind.Relative))
+        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("/SQLServer/SourceControl/pageAlterRepository.xaml", UriKind.Relative))
 
     End Sub
 
     Private Sub mnuViewApplicationMessageLog_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuViewApplicationMessageLog.Click
 
         'Load the UI display the current log file contents to the end user
-        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("Forms/LogDisplayUI.xaml", UriKind.Relative))
+        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("/SQLServer/SourceControl/MessageLogPage.xaml", UriKind.Relative))
 
     End Sub
 
     Private Sub mnuViewRepositoryMessageLog_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuViewRepositoryMessageLog.Click
 
         'Load the UI to allow the end user to view the repository message log
-        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("Forms/ViewRepositoryMessageLogUI.xaml", UriKind.Relative))
+        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("/SQLServer/SourceControl/MessageLogPage2.xaml", UriKind.Relative))
 
     End Sub
 
     Private Sub mnuOptions_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuOptions.Click
 
         'Load the UI to allow the end user to set application settings
-        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("Forms/SetSettingsUI.xaml", UriKind.Relative))
+        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("/SQLServer/SourceControl/OptionsPage.xaml", UriKind.Relative))
 
     End Sub
 
     Private Sub mnuImportDatabaseObjects_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuImportDatabaseObjects.Click
 
-        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("Forms/ImportDatabaseObjectsToRepositoryUI.xaml", UriKind.Relative))
+        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("/SQLServer/SourceControl/filePageDatabaseObjectImport.xaml", UriKind.Relative))
 
     End Sub
 
     Private Sub mnuExportDatabaseObjects_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuExportDatabaseObjects.Click
 
-        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("Forms/ExportDatabaseObjectsToDatabaseServerUI.xaml", UriKind.Relative))
+        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("/SQLServer/SourceControl/ExportDatabaseObjects.xaml", UriKind.Relative))
 
     End Sub
 
@@ -312,7 +312,7 @@ Public Class ShellWindow
 
         objSettings = New SettingsStore
         objRepositoryDefinition = New RepositoryDefinitionStructure
-        objDataAccess = New SourceControlDataAccess("DATA_SOURCE_NAME", Me.mstrServerName)
+        objDataAccess = New SourceControlDataAccess(StringResolver.GetString(18610), Me.mstrServerName)
 
         ' Only a result of 0 or more stores the definition. Otherwise ExtraValue keeps whatever it
         ' held before.
@@ -332,7 +332,7 @@ Public Class ShellWindow
         Dim strKey As String
 
         arRepositorySettings = New ArrayList
-        objDataAccess = New SourceControlDataAccess("DATA_SOURCE_NAME", Me.mstrServerName)
+        objDataAccess = New SourceControlDataAccess(StringResolver.GetString(18610), Me.mstrServerName)
         objSettings = New SettingsStore
 
         ' A result of -1 or less means the list could not be read. In that case no setting is
@@ -390,7 +390,7 @@ Public Class ShellWindow
         ' Hidden rather than Collapsed, so the Auto-height menu row keeps its space and the frame
         ' does not shift up.
         Me.mnuMasterMenu.Visibility = System.Windows.Visibility.Hidden
-        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("MESSAGE_PAGE_URI", UriKind.Relative))
+        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("/SQLServer/SourceControl/ApplicationError.xaml", UriKind.Relative))
 
     End Sub
 
@@ -405,7 +405,7 @@ Public Class ShellWindow
         objSettings.LastValue = objMessage
 
         Me.mnuMasterMenu.Visibility = System.Windows.Visibility.Hidden
-        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("MESSAGE_PAGE_URI", UriKind.Relative))
+        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("/SQLServer/SourceControl/ApplicationError.xaml", UriKind.Relative))
 
     End Sub
 
@@ -423,7 +423,7 @@ Public Class ShellWindow
         objSettings.LastValue = objMessage
 
         Me.mnuMasterMenu.Visibility = System.Windows.Visibility.Hidden
-        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("MESSAGE_PAGE_URI", UriKind.Relative))
+        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("/SQLServer/SourceControl/ApplicationError.xaml", UriKind.Relative))
 
     End Sub
 
@@ -446,7 +446,7 @@ Public Class ShellWindow
         objSettings.LastValue = objMessage
 
         Me.mnuMasterMenu.Visibility = System.Windows.Visibility.Hidden
-        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("MESSAGE_PAGE_URI", UriKind.Relative))
+        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("/SQLServer/SourceControl/ApplicationError.xaml", UriKind.Relative))
 
     End Sub
 
@@ -477,7 +477,7 @@ Public Class ShellWindow
         objSettings.LastValue = objMessage
 
         Me.mnuMasterMenu.Visibility = System.Windows.Visibility.Hidden
-        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("MESSAGE_PAGE_URI", UriKind.Relative))
+        Me.frameMainFrame.NavigationService.Navigate(New System.Uri("/SQLServer/SourceControl/ApplicationError.xaml", UriKind.Relative))
 
     End Sub
 

@@ -12,6 +12,15 @@ Partial Public Class RepositorySelectionPage
     Inherits Page
     Private _CONNECTION_STRING As String = ""
     Private _selectedRepositoryStructure As RepositoryDefinitionStructure = Nothing
+    Private Const MSG_TYP_ERR As String = "ERROR"
+    Private Const MSG_TYP_INF As String = "INFORMATION"
+    Private Const MsgNoRepositorySelected As String = "No repository selected."
+    Private Const TBL_CORRUPTED As String = "The repository table could not be read."
+    Private Const TBL_NO_SPACE_FOR_NEW_RECORD As String = "The repository selection could not be saved."
+    Private Const TBL_NOT_EXISTS_ADD_IT As String = "The repository selection has been saved."
+    Private Const TBL_NOT_EXISTS_ADD_FAILED As String = "The repository selection could not be added."
+    ' The type tag that selects the application database in SourceControlDataAccess.
+    Private ReadOnly TBL_LOCAL_REP As String = StringResolver.GetString(18610)
     'code behind
     Private Sub RepositorySelectionPage_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Dim results As Integer = -1

@@ -80,7 +80,7 @@ Namespace SQLServer.SourceControl
 			Try
 
 				'*	Get the last update date
-				lobjLastUpdateDate = lclsDataAccess.ExecuteScalarWithParameters(mstrApplicationPath, lstrSQLStatement.ToString.Trim, larParameters)
+				lobjLastUpdateDate = lclsDataAccess.QueryScalarWithParameters(mstrApplicationPath, lstrSQLStatement.ToString.Trim, larParameters)
 				If Not lobjLastUpdateDate.Equals(DBNull.Value) Then
 					pdteLastUpdateDate = Convert.ToDateTime(lobjLastUpdateDate)
 					' A return of -2 keeps "no date recorded" apart from the logged failure (-1),

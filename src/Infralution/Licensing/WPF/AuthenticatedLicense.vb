@@ -334,7 +334,7 @@ Namespace Infralution.Licensing.WPF
         ''' </summary>
         ''' <param name="disposing">Set to True when the user calls the public dispose method. 
         ''' False if we are running from the Finalize method triggered by the GC</param>
-        Protected Overridable Sub Dispose(disposing As Boolean)
+        Protected Overloads Overridable Sub Dispose(disposing As Boolean)
 
         End Sub
 

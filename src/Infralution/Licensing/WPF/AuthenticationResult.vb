@@ -38,6 +38,7 @@ Namespace Infralution.Licensing.WPF
         ''' The license has expired
         ''' </summary>
         LicenseExpired
+        ApplicationData
     End Enum
 
 End Namespace

@@ -13,7 +13,7 @@ Namespace Infralution.Licensing.WPF
     ''' <summary>
     ''' Represents the event arguments for the <see cref="BackgroundReauthenticationFailedHandler"/> events
     ''' </summary>
-    Public Class BackgroundReauthenticationFailedEventArgs
+    Partial Public Class BackgroundReauthenticationFailedEventArgs
         Inherits EventArgs
 
         ''' <summary>

@@ -3,7 +3,7 @@ Namespace Infralution.Licensing.WPF
     ''' Carries the licence failure from a background reauthentication so handlers can check its
     ''' exact type.
     ''' </summary>
-    Public Class BackgroundReauthenticationFailedEventArgs : Inherits EventArgs
+    Partial Public Class BackgroundReauthenticationFailedEventArgs : Inherits EventArgs
         Private m_ex As AuthenticatedLicenseException
 
         Public Sub New(exception As AuthenticatedLicenseException)

@@ -125,7 +125,7 @@ Namespace Infralution.Licensing.WPF
       Private Sub LicenseInstallForm_Loaded(ByVal sender As System.Object, ByVal e As RoutedEventArgs)
          If m_LicenseProvider IsNot Nothing Then
             ' Initialize labels
-            Me.Title = String.Format(Resources.EncryptedLicenseInstallForm.Window_Title, Me.ProductName)
+            Me.Title = String.Format(Global.Infralution.Licensing.WPF.Resources.EncryptedLicenseInstallForm.Window_Title, Me.ProductName)
             ' The label text is a format string taking the product name as its first argument. It
             ' is replaced in place, so formatting it again would find no placeholder.
             Me.messageLabel.Text = String.Format(Me.messageLabel.Text, Me.ProductName)
