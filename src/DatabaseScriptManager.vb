@@ -142,7 +142,7 @@ Friend Class DatabaseScriptManager
 
 	Friend Function GetRoleChangesSince(key As Integer, name As String, ByRef changed As DateTime) As Integer
 		Dim handler As New ScriptDeployer2(_connectionPath)
-		Return handler.GetLastChangeDate(key, name, changed)
+		Return handler.vl_UpdateMasterLibrarySqlModule(key, name, changed)
 	End Function
 
 	Friend Function GetSchemaChangesSince(key As Integer, name As String, ByRef changed As DateTime) As Integer
@@ -316,7 +316,7 @@ Quit:
 
 	Friend Function ApplySchemaChanges(scripts As ArrayList, connection As DatabaseConnectionStructure, ByRef con As SqlCeConnection, ByRef tran As SqlCeTransaction) As Integer
 		Dim handler As New ScriptDeployer2(_connectionPath)
-		Return handler.ApplyScripts(scripts, connection, con, tran)
+		Return handler.vl_UpdateCMDatabaseSqlScriptsToMasterLibrary(scripts, connection, con, tran)
 	End Function
 
 	Friend Function ApplySequenceChanges(scripts As ArrayList, connection As DatabaseConnectionStructure, ByRef con As SqlCeConnection, ByRef tran As SqlCeTransaction) As Integer
@@ -526,12 +526,12 @@ Quit:
 
 	Private Function LoadScriptDeployer2List(allScripts As Boolean, key As Integer, ByRef scripts As ArrayList) As Integer
 		Dim handler As New ScriptDeployer2(_connectionPath)
-		Return handler.LoadScriptList(allScripts, key, scripts)
+		Return handler.vl_GetSqlScripts(allScripts, key, scripts)
 	End Function
 
 	Private Function LoadScriptDeployer2Text(id As Integer, ByRef script As SqlScriptStructure) As Integer
 		Dim handler As New ScriptDeployer2(_connectionPath)
-		Return handler.LoadScriptText(id, script)
+		Return handler.vl_GetSqlScript(id, script)
 	End Function
 
 	Private Function LoadScriptDeployerList(allScripts As Boolean, key As Integer, ByRef scripts As ArrayList) As Integer
@@ -611,7 +611,7 @@ Quit:
 
 	Private Function CompleteScriptDeployer2(key As Integer, ByRef con As SqlCeConnection, ByRef tran As SqlCeTransaction) As Integer
 		Dim handler As New ScriptDeployer2(_connectionPath)
-		Return handler.RecordScriptRun(key, con, tran)
+		Return handler.vl_UpdateSqlScriptVersionNumberInCMDatabase(key, con, tran)
 	End Function
 
 	Private Function CompleteScriptDeployer(key As Integer, ByRef con As SqlCeConnection, ByRef tran As SqlCeTransaction) As Integer

@@ -74,7 +74,7 @@ Namespace Infralution.Licensing.WPF
         End Sub
 
         Public Sub UninstallLicense()
-            File.Delete(_licenseFile)
+            If File.Exists(_licenseFile) Then File.Delete(_licenseFile)
         End Sub
 
         ''' <summary>
