@@ -21,9 +21,9 @@ Friend Class DatabaseScriptManager
 		' The kind is upper-cased and trimmed first, so case and surrounding spaces in
 		' databaseKind do not affect the match.
 		Select Case databaseKind.ToUpper.Trim
-			Case ""
+			Case StringResolver.GetString(18610)
 				_repositoryPath = databasePath
-			Case ""
+			Case StringResolver.GetString(19666)
 				_connectionPath = databasePath
 		End Select
 	End Sub
