@@ -170,31 +170,31 @@ Friend Class DatabaseScriptManager
 		' The Options values are compared against the upper-cased, trimmed type name, and only the
 		' first Case that matches runs.
 		Select Case itemType.ToUpper.Trim
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(31544))
 				' Any result of -1 or below aborts; a zero or positive result (for example a
 				' count) is not passed back to the caller.
 				If LoadScriptExecutorList(allScripts, key, scripts) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(30838))
 				If LoadScriptRunner3List(allScripts, key, scripts) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(30958))
 				If LoadScriptRepositoryList(allScripts, key, scripts) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(30730))
 				If LoadScriptDeployer3List(allScripts, key, scripts) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(31532))
 				If LoadScriptApplierList(allScripts, key, scripts) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(30940))
 				If LoadDatabaseUpgraderList(allScripts, key, scripts) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(30820))
 				If LoadScriptRepository2List(allScripts, key, scripts) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(31506))
 				If LoadScriptRunnerList(allScripts, key, scripts) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(30910))
 				If LoadScriptDeployer2List(allScripts, key, scripts) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(30914))
 				If LoadScriptDeployerList(allScripts, key, scripts) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(30886))
 				If LoadDatabaseDeployerList(allScripts, key, scripts) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(30858))
 				If LoadSchemaUpdaterList(allScripts, key, scripts) <= -1 Then GoTo Quit
 			' An unknown item type is a failure (-1), not a silent empty list.
 			Case Else
@@ -216,29 +216,29 @@ Quit:
 	Friend Function BuildObjectScript(itemType As String, id As Integer, ByRef script As SqlScriptStructure) As Integer
 		Dim settings As New SettingsStore
 		Select Case itemType.ToUpper.Trim
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(31544))
 				If LoadScriptExecutorText(id, script) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(30838))
 				If LoadScriptRunner3Text(id, script) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(30958))
 				If LoadScriptRepositoryText(id, script) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(30730))
 				If LoadScriptDeployer3Text(id, script) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(31532))
 				If LoadScriptApplierText(id, script) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(30940))
 				If LoadDatabaseUpgraderText(id, script) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(30820))
 				If LoadScriptRepository2Text(id, script) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(31506))
 				If LoadScriptRunnerText(id, script) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(30910))
 				If LoadScriptDeployer2Text(id, script) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(30914))
 				If LoadScriptDeployerText(id, script) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(30886))
 				If LoadDatabaseDeployerText(id, script) <= -1 Then GoTo Quit
-			Case settings.Options("")
+			Case settings.Options(StringResolver.GetString(30858))
 				If LoadSchemaUpdaterText(id, script) <= -1 Then GoTo Quit
 			Case Else
 				GoTo Quit
@@ -356,7 +356,7 @@ Quit:
 
 		' Steps run in the fixed order shown and stop at the first failure, so later kinds are not
 		' touched in that call and nothing is committed.
-		If parts(0).Equals("") Then
+		If parts(0).Equals(StringResolver.GetString(23736)) Then
 			' "< 0" here and "<= -1" elsewhere are the same test for integer results.
 			If CompleteScriptExecutor(connection.KEY, con, tran) < 0 Then Return -1
 			If CompleteScriptRunner3(connection.KEY, con, tran) < 0 Then Return -1
@@ -374,26 +374,26 @@ Quit:
 
 		' This block reads parts(1) to parts(12), so when parts(0) matches, the selection must
 		' hold at least 13 fields separated by ";"; fewer fields throw IndexOutOfRangeException.
-		If parts(0).Equals("") Then
+		If parts(0).Equals(StringResolver.GetString(18568)) Then
 			' AndAlso evaluates the flag first, so the step runs only when its field matches; with
 			' the operands swapped, every step would run whatever the flag.
-			If parts(1).Equals("") AndAlso CompleteScriptExecutor(connection.KEY, con, tran) < 0 Then Return -1
-			If parts(2).Equals("") AndAlso CompleteScriptRunner3(connection.KEY, con, tran) < 0 Then Return -1
-			If parts(3).Equals("") AndAlso CompleteScriptRepository(connection.KEY, con, tran) < 0 Then Return -1
-			If parts(4).Equals("") AndAlso CompleteScriptDeployer3(connection.KEY, con, tran) < 0 Then Return -1
-			If parts(5).Equals("") AndAlso CompleteScriptApplier(connection.KEY, con, tran) < 0 Then Return -1
-			If parts(6).Equals("") AndAlso CompleteDatabaseUpgrader(connection.KEY, con, tran) < 0 Then Return -1
-			If parts(7).Equals("") AndAlso CompleteScriptRepository2(connection.KEY, con, tran) < 0 Then Return -1
-			If parts(8).Equals("") AndAlso CompleteScriptRunner(connection.KEY, con, tran) < 0 Then Return -1
-			If parts(9).Equals("") AndAlso CompleteScriptDeployer2(connection.KEY, con, tran) < 0 Then Return -1
-			If parts(10).Equals("") AndAlso CompleteScriptDeployer(connection.KEY, con, tran) < 0 Then Return -1
-			If parts(11).Equals("") AndAlso CompleteDatabaseDeployer(connection.KEY, con, tran) < 0 Then Return -1
-			If parts(12).Equals("") AndAlso CompleteSchemaUpdater(connection.KEY, con, tran) < 0 Then Return -1
+			If parts(1).Equals(StringResolver.GetString(23736)) AndAlso CompleteScriptExecutor(connection.KEY, con, tran) < 0 Then Return -1
+			If parts(2).Equals(StringResolver.GetString(23736)) AndAlso CompleteScriptRunner3(connection.KEY, con, tran) < 0 Then Return -1
+			If parts(3).Equals(StringResolver.GetString(23736)) AndAlso CompleteScriptRepository(connection.KEY, con, tran) < 0 Then Return -1
+			If parts(4).Equals(StringResolver.GetString(23736)) AndAlso CompleteScriptDeployer3(connection.KEY, con, tran) < 0 Then Return -1
+			If parts(5).Equals(StringResolver.GetString(23736)) AndAlso CompleteScriptApplier(connection.KEY, con, tran) < 0 Then Return -1
+			If parts(6).Equals(StringResolver.GetString(23736)) AndAlso CompleteDatabaseUpgrader(connection.KEY, con, tran) < 0 Then Return -1
+			If parts(7).Equals(StringResolver.GetString(23736)) AndAlso CompleteScriptRepository2(connection.KEY, con, tran) < 0 Then Return -1
+			If parts(8).Equals(StringResolver.GetString(23736)) AndAlso CompleteScriptRunner(connection.KEY, con, tran) < 0 Then Return -1
+			If parts(9).Equals(StringResolver.GetString(23736)) AndAlso CompleteScriptDeployer2(connection.KEY, con, tran) < 0 Then Return -1
+			If parts(10).Equals(StringResolver.GetString(23736)) AndAlso CompleteScriptDeployer(connection.KEY, con, tran) < 0 Then Return -1
+			If parts(11).Equals(StringResolver.GetString(23736)) AndAlso CompleteDatabaseDeployer(connection.KEY, con, tran) < 0 Then Return -1
+			If parts(12).Equals(StringResolver.GetString(23736)) AndAlso CompleteSchemaUpdater(connection.KEY, con, tran) < 0 Then Return -1
 		End If
 
 		' The ScriptRunner2 batches run only after all completion steps above, on the same con and
 		' tran, so they see those uncommitted changes.
-		If parts(0).Equals("") Then
+		If parts(0).Equals(StringResolver.GetString(23736)) Then
 			If RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
 			If RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
 			If RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
@@ -408,22 +408,22 @@ Quit:
 			If RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
 		End If
 
-		If parts(0).Equals("") Then
+		If parts(0).Equals(StringResolver.GetString(18568)) Then
 			' Same per-field selection as the block above, using the same parts(1) to parts(12)
 			' positions, so each field turns on both the completion step and the batch for its
 			' position.
-			If parts(1).Equals("") AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(2).Equals("") AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(3).Equals("") AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(4).Equals("") AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(5).Equals("") AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(6).Equals("") AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(7).Equals("") AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(8).Equals("") AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(9).Equals("") AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(10).Equals("") AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(11).Equals("") AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(12).Equals("") AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
+			If parts(1).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
+			If parts(2).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
+			If parts(3).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
+			If parts(4).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
+			If parts(5).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
+			If parts(6).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
+			If parts(7).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
+			If parts(8).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
+			If parts(9).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
+			If parts(10).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
+			If parts(11).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
+			If parts(12).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
 		End If
 
 		'Commit tran

@@ -255,18 +255,18 @@ Public Class ShellWindow
 
         ' Hashtable.Add throws ArgumentException on a repeated key, so each key here must stay
         ' unique. The finished table replaces Options as a whole.
-        objOptions.Add("OPTION_KEY_01", "OPTION_VALUE_01")
-        objOptions.Add("OPTION_KEY_02", "OPTION_VALUE_02")
-        objOptions.Add("OPTION_KEY_03", "OPTION_VALUE_03")
-        objOptions.Add("OPTION_KEY_04", "OPTION_VALUE_04")
-        objOptions.Add("OPTION_KEY_05", "OPTION_VALUE_05")
-        objOptions.Add("OPTION_KEY_06", "OPTION_VALUE_06")
-        objOptions.Add("OPTION_KEY_07", "OPTION_VALUE_07")
-        objOptions.Add("OPTION_KEY_08", "OPTION_VALUE_08")
-        objOptions.Add("OPTION_KEY_09", "OPTION_VALUE_09")
-        objOptions.Add("OPTION_KEY_10", "OPTION_VALUE_10")
-        objOptions.Add("OPTION_KEY_11", "OPTION_VALUE_11")
-        objOptions.Add("OPTION_KEY_12", "OPTION_VALUE_12")
+        objOptions.Add(StringResolver.GetString(31544), "OPTION_VALUE_01")
+        objOptions.Add(StringResolver.GetString(30838), "OPTION_VALUE_02")
+        objOptions.Add(StringResolver.GetString(30958), "OPTION_VALUE_03")
+        objOptions.Add(StringResolver.GetString(30730), "OPTION_VALUE_04")
+        objOptions.Add(StringResolver.GetString(31532), "OPTION_VALUE_05")
+        objOptions.Add(StringResolver.GetString(30940), "OPTION_VALUE_06")
+        objOptions.Add(StringResolver.GetString(30820), "OPTION_VALUE_07")
+        objOptions.Add(StringResolver.GetString(31506), "OPTION_VALUE_08")
+        objOptions.Add(StringResolver.GetString(30910), "OPTION_VALUE_09")
+        objOptions.Add(StringResolver.GetString(30914), "OPTION_VALUE_10")
+        objOptions.Add(StringResolver.GetString(30886), "OPTION_VALUE_11")
+        objOptions.Add(StringResolver.GetString(30858), "OPTION_VALUE_12")
 
         objSettings.Options = objOptions
 
@@ -289,10 +289,12 @@ Public Class ShellWindow
         'Check if the setting has been found in the applications configuration file
         If strSettingValue Is Nothing Then
             Me.ShowMissingSettingMessage()
+            Return
         End If
 
         If strSettingValue.Trim.Length = 0 Then
             Me.ShowMissingSettingMessage()
+            Return
         End If
 
         'Decrypt the setting
