@@ -52,11 +52,11 @@ Friend Class ViewRouter
             Case "PAGE"
                 pageName = mPage.Name.ToString.Trim
                 Select Case pageName
-                    Case "ApplicationError"
+                    Case "Page1"
                         ApplyThemeStyler(PropertyName)
-                    Case "ApplicationMessageLog"
+                    Case "Page2"
                         ApplyLayoutStyler(PropertyName)
-                    Case "ClearRepository"
+                    Case "Page3"
                         ApplyThemeApplier(PropertyName)
                     Case "EditRepository"
                         ApplyControlStyler(PropertyName)
@@ -70,8 +70,8 @@ Friend Class ViewRouter
                         ApplyThemeApplier4(PropertyName)
                     Case "RepositoryMessageLog"
                         ApplyThemeApplier5(PropertyName)
-                    Case "SetRepository"
-                        ' SetRepository must contain the controls ThemeApplier6 looks up by name, or
+                    Case "Page10"
+                        ' Page10 must contain the controls ThemeApplier6 looks up by name, or
                         ' applying the theme throws.
                         ApplyThemeApplier6(PropertyName)
                 End Select
