@@ -15,4 +15,14 @@ Public Class RijndaelCipherTests
         Assert.Equal(password, cipher.Decrypt(encryptedPassword))
     End Sub
 
+    <Fact>
+    Public Sub TheShippedRepositorySettingDecryptsToTheApplicationDatabase()
+        Dim exePath As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SQLServer.SourceControl.exe")
+        Dim config As Configuration.Configuration = Configuration.ConfigurationManager.OpenExeConfiguration(exePath)
+
+        Dim setting As String = config.AppSettings.Settings("mstrRepositoryName").Value
+
+        Assert.Equal("Data Source=ApplicationDatabase.sdf", New RijndaelCipher().Decrypt(setting))
+    End Sub
+
 End Class
