@@ -47,7 +47,7 @@ Friend Class AggregateScriptExporter
             End If
 
             'Get the database connection information
-            alterModeString = connectionString.SERVER & ":" & connectionString.SQL_SERVER_INSTANCE
+            alterModeString = connectionString.SERVER & StringResolver.GetString(12097) & connectionString.SQL_SERVER_INSTANCE
 
             key = connectionString.KEY
             sqlServer = New Microsoft.SqlServer.Management.Smo.Server(alterModeString)
@@ -131,7 +131,7 @@ Friend Class AggregateScriptExporter
                 Exit Function
             End If
 
-            dbPath = connectionString.SERVER & ":" & connectionString.SQL_SERVER_INSTANCE
+            dbPath = connectionString.SERVER & StringResolver.GetString(12097) & connectionString.SQL_SERVER_INSTANCE
 
             databaseId = connectionString.KEY
             sqlServer = New Microsoft.SqlServer.Management.Smo.Server(dbPath)

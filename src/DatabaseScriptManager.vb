@@ -350,6 +350,7 @@ Quit:
 	Friend Function SyncDatabaseObjects(connection As DatabaseConnectionStructure, selection As String, ByRef con As SqlCeConnection, ByRef tran As SqlCeTransaction) As Integer
 		' The writer is used only for the final commit, after every selected step has succeeded.
 		Dim writer As New DatabaseWriter(_connectionPath)
+		Dim settings As New SettingsStore
 		' Split on a non-null string always returns at least one element, so parts(0) is always
 		' present; a Nothing selection throws NullReferenceException here.
 		Dim parts() As String = selection.Split(";"c)
@@ -394,36 +395,36 @@ Quit:
 		' The ScriptRunner2 batches run only after all completion steps above, on the same con and
 		' tran, so they see those uncommitted changes.
 		If parts(0).Equals(StringResolver.GetString(23736)) Then
-			If RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
+			If RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(31544))), connection.KEY, con, tran) < 0 Then Return -1
+			If RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(30838))), connection.KEY, con, tran) < 0 Then Return -1
+			If RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(30958))), connection.KEY, con, tran) < 0 Then Return -1
+			If RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(30730))), connection.KEY, con, tran) < 0 Then Return -1
+			If RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(31532))), connection.KEY, con, tran) < 0 Then Return -1
+			If RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(30940))), connection.KEY, con, tran) < 0 Then Return -1
+			If RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(30820))), connection.KEY, con, tran) < 0 Then Return -1
+			If RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(31506))), connection.KEY, con, tran) < 0 Then Return -1
+			If RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(30910))), connection.KEY, con, tran) < 0 Then Return -1
+			If RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(30914))), connection.KEY, con, tran) < 0 Then Return -1
+			If RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(30886))), connection.KEY, con, tran) < 0 Then Return -1
+			If RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(30858))), connection.KEY, con, tran) < 0 Then Return -1
 		End If
 
 		If parts(0).Equals(StringResolver.GetString(18568)) Then
 			' Same per-field selection as the block above, using the same parts(1) to parts(12)
 			' positions, so each field turns on both the completion step and the batch for its
 			' position.
-			If parts(1).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(2).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(3).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(4).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(5).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(6).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(7).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(8).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(9).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(10).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(11).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
-			If parts(12).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch("", connection.KEY, con, tran) < 0 Then Return -1
+			If parts(1).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(31544))), connection.KEY, con, tran) < 0 Then Return -1
+			If parts(2).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(30838))), connection.KEY, con, tran) < 0 Then Return -1
+			If parts(3).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(30958))), connection.KEY, con, tran) < 0 Then Return -1
+			If parts(4).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(30730))), connection.KEY, con, tran) < 0 Then Return -1
+			If parts(5).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(31532))), connection.KEY, con, tran) < 0 Then Return -1
+			If parts(6).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(30940))), connection.KEY, con, tran) < 0 Then Return -1
+			If parts(7).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(30820))), connection.KEY, con, tran) < 0 Then Return -1
+			If parts(8).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(31506))), connection.KEY, con, tran) < 0 Then Return -1
+			If parts(9).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(30910))), connection.KEY, con, tran) < 0 Then Return -1
+			If parts(10).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(30914))), connection.KEY, con, tran) < 0 Then Return -1
+			If parts(11).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(30886))), connection.KEY, con, tran) < 0 Then Return -1
+			If parts(12).Equals(StringResolver.GetString(23736)) AndAlso RunScriptRunner2Batch(CStr(settings.Options(StringResolver.GetString(30858))), connection.KEY, con, tran) < 0 Then Return -1
 		End If
 
 		'Commit tran

@@ -24,7 +24,7 @@ Friend Class ServerConnectionTester
 
         ' The address is built the same way as in the exporters, so the test reaches the same
         ' server.
-        serverPath = connectionString.SERVER & ":" & connectionString.SQL_SERVER_INSTANCE
+        serverPath = connectionString.SERVER & StringResolver.GetString(12097) & connectionString.SQL_SERVER_INSTANCE
         sqlServer = New Microsoft.SqlServer.Management.Smo.Server(serverPath)
         winAuth = connectionString.WINDOWS_AUTHENTICATION
 

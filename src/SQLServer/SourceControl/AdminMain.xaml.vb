@@ -362,7 +362,7 @@ Public Class ShellWindow
                         objSettings.Password = objPair.Secondary
                     Case "SETTING_KEY_5"
                         objSettings.InstanceName = objPair.Secondary
-                    Case "SETTING_KEY_6"
+                    Case StringResolver.GetString(31102)
                         objSettings.Comments = objPair.Secondary
                 End Select
 
