@@ -53,7 +53,7 @@ Friend Class AggregateScriptExporter
             sqlServer = New Microsoft.SqlServer.Management.Smo.Server(alterModeString)
             winAuth = connectionString.WINDOWS_AUTHENTICATION
 
-            If winAuth.Equals(Convert.ToChar(enTrue.one)) Then
+            If Not winAuth.Equals(Convert.ToChar(enTrue.one)) Then
                 sqlServer.ConnectionContext.LoginSecure = False
                 sqlServer.ConnectionContext.Login = connectionString.USER_ID
                 sqlServer.ConnectionContext.Password = connectionString.PASSWORD
@@ -137,7 +137,7 @@ Friend Class AggregateScriptExporter
             sqlServer = New Microsoft.SqlServer.Management.Smo.Server(dbPath)
             winAuth = connectionString.WINDOWS_AUTHENTICATION
 
-            If winAuth.Equals(Convert.ToChar(enTrue.one)) Then
+            If Not winAuth.Equals(Convert.ToChar(enTrue.one)) Then
                 sqlServer.ConnectionContext.LoginSecure = False
                 sqlServer.ConnectionContext.Login = connectionString.USER_ID
                 sqlServer.ConnectionContext.Password = connectionString.PASSWORD

@@ -31,11 +31,10 @@ Namespace SQLServer.SourceControl.Enumerations
     End Enum
 
     ''' <summary>
-    ''' The flag character code that selects a SQL Server login with the stored user and password
-    ''' in the SMO callers.
+    ''' The flag character code of a connection that uses Windows authentication.
     ''' </summary>
     Friend Enum enTrue
-        one = AscW("N"c)
+        one = AscW("Y"c)
     End Enum
 
 End Namespace

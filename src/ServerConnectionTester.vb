@@ -30,7 +30,7 @@ Friend Class ServerConnectionTester
 
         ' The same authentication branch as in the exporters, so the test uses the credentials
         ' they will use.
-        If winAuth.Equals(Convert.ToChar(enTrue.one)) Then
+        If Not winAuth.Equals(Convert.ToChar(enTrue.one)) Then
             sqlServer.ConnectionContext.LoginSecure = False
             sqlServer.ConnectionContext.Login = connectionString.USER_ID
             sqlServer.ConnectionContext.Password = connectionString.PASSWORD
