@@ -327,6 +327,7 @@ Class ConnectionRepository
         encryption = New RijndaelCipher
         database = New SqlCeDataAccess
         connectionSettings = New DatabaseConnectionStructure
+        reader = Nothing
 
         ' Script SELECT statement
         sqlStatement.Append(StringResolver.GetString(8630))
@@ -397,6 +398,10 @@ Class ConnectionRepository
             reader.Dispose()
 
         Catch ex As Exception
+            If reader IsNot Nothing Then
+                reader.Close()
+                reader.Dispose()
+            End If
             ' The failure is logged with the requested key, since connectionSettings may be only
             ' partly filled.
             LogMessage(databaseConnection.KEY, StringResolver.GetString(17747), StringResolver.GetString(10962), StringResolver.GetString(8486), StringResolver.GetString(10990), ex.Message, ex.StackTrace)
