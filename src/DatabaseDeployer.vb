@@ -144,9 +144,11 @@ Class DatabaseDeployer
         connectionParameter.Value = connectionKey
         parameters.Add(connectionParameter)
 
+        Dim reader As SqlCeDataReader = Nothing
+
         Try
 
-            Dim reader As SqlCeDataReader = dataAccess.QueryReaderWithParameters(connectionString, sql.ToString.Trim, parameters)
+            reader = dataAccess.QueryReaderWithParameters(connectionString, sql.ToString.Trim, parameters)
 
             Do While reader.Read
 
@@ -172,6 +174,11 @@ Class DatabaseDeployer
             Return count
 
         Catch ex As Exception
+
+            If reader IsNot Nothing Then
+                reader.Close()
+                reader.Dispose()
+            End If
 
             WriteMessageLog(connectionKey, StringResolver.GetString(17747), StringResolver.GetString(44604), StringResolver.GetString(42400), StringResolver.GetString(45052), ex.Message, ex.StackTrace)
 
