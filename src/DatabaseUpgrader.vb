@@ -246,7 +246,7 @@ Friend Class DatabaseUpgrader
         ' in the list.
         Dim vReturnValue As Integer = 0
         Dim vStringBuilder As Text.StringBuilder : Dim vParameters As ArrayList : Dim vDataAccess As SqlCeDataAccess
-        Dim vKeyParameter As QueryParameter : Dim vDataReader As SqlCeDataReader
+        Dim vKeyParameter As QueryParameter : Dim vDataReader As SqlCeDataReader = Nothing
 
         vStringBuilder = New Text.StringBuilder
         vParameters = New ArrayList
@@ -308,6 +308,9 @@ Friend Class DatabaseUpgrader
             vDataReader.Dispose()
             Return vReturnValue
         Catch ex As Exception
+            If vDataReader IsNot Nothing Then
+                vDataReader.Close() : vDataReader.Dispose()
+            End If
             WriteStatusMessage(pConnectionKey, StringResolver.GetString(17747), StringResolver.GetString(63356), _
                 StringResolver.GetString(60545), StringResolver.GetString(63292), ex.Message, ex.StackTrace)
             Return -1
