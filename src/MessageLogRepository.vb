@@ -122,7 +122,7 @@ Friend Class MessageLogRepository
 
             sqlParam.DataType = SqlDbType.NVarChar
             sqlParam.ParameterName = StringResolver.GetString(82938)
-            sqlParam.Size = 1
+            sqlParam.Size = moduleMethod.Length
             sqlParam.Value = moduleMethod
 
             alParameterArrayList.Add(sqlParam)
@@ -279,7 +279,7 @@ Friend Class MessageLogRepository
 
             sqlParamMSN.DataType = SqlDbType.NVarChar
             sqlParamMSN.ParameterName = StringResolver.GetString(82938)
-            sqlParamMSN.Size = 1
+            sqlParamMSN.Size = moduleNameAndMethodCSV.Length
             sqlParamMSN.Value = moduleNameAndMethodCSV
 
             alParameterArrayList.Add(sqlParamMSN)
@@ -353,6 +353,11 @@ Friend Class MessageLogRepository
             InsertLogEntry(messageLogStructObj)
 
             Return -1
+
+        Finally
+            If sqlReader IsNot Nothing Then
+                sqlReader.Close()
+            End If
 
         End Try
 
@@ -428,6 +433,11 @@ Friend Class MessageLogRepository
             InsertLogEntry(messageLogStructObj)
 
             Return -1
+
+        Finally
+            If sqlReader IsNot Nothing Then
+                sqlReader.Close()
+            End If
 
         End Try
 
