@@ -177,7 +177,7 @@ Public Function FindMessages(ByVal p_DatabaseConnectionKey As Integer, ByVal p_F
     Dim mySqlCeCommand As System.Text.StringBuilder = New System.Text.StringBuilder
     Dim myParametersCollection As System.Collections.ArrayList = New System.Collections.ArrayList
     Dim myMessageLogCollection As System.Collections.ArrayList = New System.Collections.ArrayList
-    Dim myReader As System.Data.SqlServerCe.SqlCeDataReader
+    Dim myReader As System.Data.SqlServerCe.SqlCeDataReader = Nothing
     Dim myConnection As SqlCeDataAccess = New SqlCeDataAccess
     Dim myParameters As QueryParameter = Nothing
     Dim myMessageLogStruct As SQLServer.SourceControl.Structures.MessageLog.MessageLogStruct
@@ -352,6 +352,10 @@ Public Function FindMessages(ByVal p_DatabaseConnectionKey As Integer, ByVal p_F
         myErrorLogStruct.ERROR_EXCEPTION_STACK_TRACE = ex.StackTrace
         InsertMessage(myErrorLogStruct)
         Return -1
+    Finally
+        If myReader IsNot Nothing Then
+            myReader.Close()
+        End If
     End Try
 
 End Function
@@ -368,7 +372,7 @@ Public Function LoadModuleNames(ByVal p_DatabaseConnectionKey As Integer, ByRef 
     Dim myModuleNames As System.Collections.ArrayList
     Dim myConnection As SqlCeDataAccess
     Dim myParameters As QueryParameter = Nothing
-    Dim myReader As System.Data.SqlServerCe.SqlCeDataReader
+    Dim myReader As System.Data.SqlServerCe.SqlCeDataReader = Nothing
     Dim ex As Exception
     Dim myMessageLogStruct As SQLServer.SourceControl.Structures.MessageLog.MessageLogStruct
 
@@ -430,6 +434,10 @@ Public Function LoadModuleNames(ByVal p_DatabaseConnectionKey As Integer, ByRef 
         myMessageLogStruct.ERROR_EXCEPTION_STACK_TRACE = ex.StackTrace
         InsertMessage(myMessageLogStruct)
         Return -1
+    Finally
+        If myReader IsNot Nothing Then
+            myReader.Close()
+        End If
     End Try
 
 End Function
