@@ -13,8 +13,8 @@ Imports SQLServer.SourceControl.Structures.SMO
 Class ProcedureScriptExporter
     Private co As String = ""
     Private Const CQ_BACKSLASH As String = "\"
-    ' The WINDOWS_AUTHENTICATION flag value that selects a SQL Server login below.
-    Private Const AUTHENTICATION_TYPE_WINDOWS As String = "N"
+    ' The WINDOWS_AUTHENTICATION flag value of a connection that uses Windows authentication.
+    Private Const AUTHENTICATION_TYPE_WINDOWS As String = "Y"
     Private Const CC_STORED_PROCEDURE As String = "STORED PROCEDURE"
     Private Const CM_SMO_CHANGE_SINCE_SYNC As String = "Counting the stored procedures changed since the last sync failed."
     Private Const CM_SMO_STOREDPROCEDURES As String = "Scripting the changed stored procedures failed."
@@ -57,7 +57,7 @@ Class ProcedureScriptExporter
             coServerOject = New Server(lkConnectionString)
             lkType = p_diStructure.WINDOWS_AUTHENTICATION
 
-            If lkType.Equals(Convert.ToChar(AUTHENTICATION_TYPE_WINDOWS)) Then
+            If Not lkType.Equals(Convert.ToChar(AUTHENTICATION_TYPE_WINDOWS)) Then
                 coServerOject.ConnectionContext.LoginSecure = False
                 coServerOject.ConnectionContext.Login = p_diStructure.USER_ID
                 coServerOject.ConnectionContext.Password = p_diStructure.PASSWORD
@@ -125,7 +125,7 @@ Class ProcedureScriptExporter
             coServerOject = New Server(lkConnectionString)
             lkType = p_diStructure.WINDOWS_AUTHENTICATION
 
-            If lkType.Equals(Convert.ToChar(AUTHENTICATION_TYPE_WINDOWS)) Then
+            If Not lkType.Equals(Convert.ToChar(AUTHENTICATION_TYPE_WINDOWS)) Then
                 coServerOject.ConnectionContext.LoginSecure = False
                 coServerOject.ConnectionContext.Login = p_diStructure.USER_ID
                 coServerOject.ConnectionContext.Password = p_diStructure.PASSWORD
