@@ -94,7 +94,7 @@ Friend Class RepositoryCreator
         Catch ex As Exception
             ' Logged under the name getAllSourceControlRepositories, which is what to search for
             ' in the message log.
-            logError("SourceControl.Repository", "getAllSourceControlRepositories", "Exception", "General", ex.Message, ex.StackTrace)
+            logError("Exception", "General", "SourceControl.Repository", "getAllSourceControlRepositories", ex.Message, ex.StackTrace)
             pstrErrorMessage = ex.Message
             Return -1
         End Try
@@ -149,7 +149,7 @@ Friend Class RepositoryCreator
 
         Catch ex As Exception
             ' Logged under the name listAllSourceControlRepositories.
-            logError("SourceControl.Repository", "listAllSourceControlRepositories", "Exception", "General", ex.Message, ex.StackTrace)
+            logError("Exception", "General", "SourceControl.Repository", "listAllSourceControlRepositories", ex.Message, ex.StackTrace)
             pstrErrorMessage = ex.Message
             Return -1
         End Try
@@ -243,7 +243,7 @@ Friend Class RepositoryCreator
             If File.Exists(objSourceControlRepository.REPOSITORY_DIRECTORY_PATH.Trim & objSourceControlRepository.REPOSITORY_NAME.Trim & ksApplicationDatabaseExtension) Then
                 File.Delete(objSourceControlRepository.REPOSITORY_DIRECTORY_PATH.Trim & objSourceControlRepository.REPOSITORY_NAME.Trim & ksApplicationDatabaseExtension)
             End If
-            logError("SourceControl.Repository", "create", "Exception", "General", ex.Message, ex.StackTrace)
+            logError("Exception", "General", "SourceControl.Repository", "create", ex.Message, ex.StackTrace)
             pstrErrorMessage = ex.Message
             ' The exception message is lower-cased before the search, so any casing of "duplicate
             ' key" yields -2.
@@ -317,7 +317,7 @@ Friend Class RepositoryCreator
             intReturnValue = _aclsData.ExecuteWithParameters(mDBServerIPAddress, strSQL.ToString, objStoredProcParams)
 
         Catch ex As Exception
-            logError("SourceControl.Repository", "modify", "Exception", "General", ex.Message, ex.StackTrace)
+            logError("Exception", "General", "SourceControl.Repository", "modify", ex.Message, ex.StackTrace)
             pstrErrorMessage = ex.Message
             Return -1
         End Try
@@ -354,7 +354,7 @@ Friend Class RepositoryCreator
             _aclsData.ExecuteWithParameters(mDBServerIPAddress, strSQL.ToString, objStoredProcParams)
 
         Catch ex As Exception
-            logError("SourceControl.Repository", "delete", "Exception", "General", ex.Message, ex.StackTrace)
+            logError("Exception", "General", "SourceControl.Repository", "delete", ex.Message, ex.StackTrace)
             pstrErrorMessage = ex.Message
             Return -1
         End Try
