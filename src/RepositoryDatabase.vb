@@ -56,11 +56,12 @@ Friend Class RepositoryDatabase
                      "RepositorytModel", StringResolver.GetString(12034),
                      StringResolver.GetString(27928), StringResolver.GetString(27928))
         Catch objException As Exception
-            ' Only logged. pErrorMessage keeps whatever the creation step put in it.
+            ' Logged and reported to the caller through pErrorMessage.
             WriteLog(0, StringResolver.GetString(17747), StringResolver.GetString(12086),
                      "RepositorytModel", StringResolver.GetString(12034),
                      StringResolver.GetString(11479) & pRepositoryDefinition.REPOSITORY_NAME & ". " & objException.Message,
                      objException.StackTrace)
+            pErrorMessage = StringResolver.GetString(11479) & pRepositoryDefinition.REPOSITORY_NAME & ". " & objException.Message
             output = -1
         End Try
 
@@ -91,7 +92,8 @@ Friend Class RepositoryDatabase
         Try
             engine.LocalConnectionString = pConnectionString
 
-            engine.Compact("Data source=" & pRepositoryDefinition.REPOSITORY_PASSWORD.Trim)
+            ' An empty data source compacts the repository in place under the new password.
+            engine.Compact("Data source=;Password=" & pRepositoryDefinition.REPOSITORY_PASSWORD.Trim)
 
             ' Stored back to the caller only after Compact returns without error.
             pRepositoryDefinition.REPOSITORY_CONNECTION_STRING = connectionString
@@ -109,6 +111,8 @@ Friend Class RepositoryDatabase
             pErrorMessage = StringResolver.GetString(11479) & pRepositoryDefinition.REPOSITORY_NAME & ". " & objException.Message
             output = -1
             Return output
+        Finally
+            engine.Dispose()
         End Try
 
         Return 0
@@ -202,6 +206,8 @@ Friend Class RepositoryDatabase
             pErrorMessage = StringResolver.GetString(11479) & pRepositoryDefinition.REPOSITORY_NAME & ". " & objException.Message
             output = -1
             Return output
+        Finally
+            engine.Dispose()
         End Try
 
         Return 0
@@ -234,7 +240,7 @@ Friend Class RepositoryDatabase
         Dim dataAccess As SqlCeDataAccess
         Dim count As Integer = 0
         Dim record As KeyedRecord
-        Dim reader As SqlCeDataReader
+        Dim reader As SqlCeDataReader = Nothing
 
         sql = New StringBuilder()
         objectList = New ArrayList()
@@ -271,6 +277,11 @@ Friend Class RepositoryDatabase
                      objException.StackTrace)
             pErrorMessage = StringResolver.GetString(11479) & objectName & ". " & objException.Message
             output = -1
+        Finally
+            If reader IsNot Nothing Then
+                reader.Close()
+                reader.Dispose()
+            End If
         End Try
 
         Return output
@@ -341,7 +352,7 @@ Friend Class RepositoryDatabase
         Dim dataAccess As SqlCeDataAccess
         Dim count As Integer = 0
         Dim item As ItemRecord
-        Dim reader As SqlCeDataReader
+        Dim reader As SqlCeDataReader = Nothing
 
         sql = New StringBuilder()
         itemList = New ArrayList()
@@ -380,6 +391,11 @@ Friend Class RepositoryDatabase
                      objException.StackTrace)
             pErrorMessage = StringResolver.GetString(11479) & objectName & ". " & objException.Message
             output = -1
+        Finally
+            If reader IsNot Nothing Then
+                reader.Close()
+                reader.Dispose()
+            End If
         End Try
 
         Return output

@@ -230,7 +230,12 @@ Namespace System.Data.SqlServerCe
     End Class
 
     Public Class SqlCeEngine
+        Implements IDisposable
+
         Public Sub New()
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
         Public Property LocalConnectionString As String
@@ -244,7 +249,8 @@ Namespace System.Data.SqlServerCe
 
         ''' <summary>
         ''' Compacts the local database in place; when the destination names a data source, the
-        ''' compacted file is then copied there.
+        ''' compacted file is then copied there. An empty data source (with only a password) means
+        ''' in place.
         ''' </summary>
         Public Sub Compact(ByVal destinationConnectionString As String)
             Dim destination As String = ""
