@@ -29,7 +29,7 @@ Friend Class RepositoryStore
 		Dim arrayList As ArrayList
 		Dim selectRepository As SqlCeDataAccess
 		Dim repositoryDefinition As RepositoryDefinitionStructure
-		Dim sqlCoreReader As SqlCeDataReader
+		Dim sqlCoreReader As SqlCeDataReader = Nothing
 
 		sql = New StringBuilder
 		arrayList = New ArrayList
@@ -59,11 +59,14 @@ Friend Class RepositoryStore
 				Exit While
 			End While
 			repository = repositoryDefinition
-			sqlCoreReader.Close()
-			sqlCoreReader.Dispose()
 		Catch ex As Exception
 			Call Me.LogError(StringResolver.GetString(17747), StringResolver.GetString(4162), StringResolver.GetString(4110), StringResolver.GetString(4155), ex.Message, ex.StackTrace)
 			Return -1
+		Finally
+			If sqlCoreReader IsNot Nothing Then
+				sqlCoreReader.Close()
+				sqlCoreReader.Dispose()
+			End If
 		End Try
 		Return 0
 	End Function
