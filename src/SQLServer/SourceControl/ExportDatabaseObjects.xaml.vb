@@ -481,7 +481,11 @@ Partial Public Class ExportDatabaseObjectsPage
             ' With no resolver, the reader does not fetch external entities or DTDs referenced by
             ' the highlighting file.
             ixrAvalon.XmlResolver = Nothing
-            Me.aeteDatabaseObjectScript.SyntaxHighlighting = ICSharpCode.AvalonEdit.Highlighting.Xshd.HighlightingLoader.Load(ixrAvalon, ICSharpCode.AvalonEdit.Highlighting.HighlightingManager.Instance)
+            Try
+               Me.aeteDatabaseObjectScript.SyntaxHighlighting = ICSharpCode.AvalonEdit.Highlighting.Xshd.HighlightingLoader.Load(ixrAvalon, ICSharpCode.AvalonEdit.Highlighting.HighlightingManager.Instance)
+            Finally
+               ixrAvalon.Close()
+            End Try
             Me.aeteDatabaseObjectScript.TextArea.IndentationStrategy = New ICSharpCode.AvalonEdit.Indentation.DefaultIndentationStrategy
       End Select
    End Sub
