@@ -90,6 +90,8 @@ Public Class MessageLogPage
 
         ' The total is recounted under the new filter before loading, so the page list matches the
         ' filtered set. The reload always starts at offset 0.
+        Me.iPageNumber = 0
+
         If translateClickEventFilter(Me.strSQLWhereClause, _
                                      Me.strFilterCriteria, _
                                      iTotalMessages) <= -1 Then
@@ -150,6 +152,8 @@ Public Class MessageLogPage
             Me.strFilterCriteria = ""
         End If
 
+        Me.iPageNumber = 0
+
         If translateClickEventFilter(Me.strSQLWhereClause, _
                                      Me.strFilterCriteria, _
                                      iTotalMessages) <= -1 Then
@@ -204,6 +208,8 @@ Public Class MessageLogPage
         Else
             Me.strSQLWhereClause = ""
         End If
+
+        Me.iPageNumber = 0
 
         If translateClickEventFilter(Me.strSQLWhereClause, _
                                      Me.strFilterCriteria, _
@@ -520,7 +526,7 @@ Public Class MessageLogPage
                                      aryMessageLog) <= -1 Then
 
             displayLoadErrorMessage(StringResolver.GetString(17747), _
-                                    strErrorMessage)
+                                    StringResolver.GetString(17770))
             Return -1
         End If
 
