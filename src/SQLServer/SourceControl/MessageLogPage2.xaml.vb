@@ -320,9 +320,9 @@ Partial Public Class MessageLogPage2
 
             'Get the name of the sql server instance selected
             tmpListboxItem = CType(clstSqlServerInstances.SelectedItem, ListBoxItem)
-            ' Blank instance names are shown with the 29914 string, so for those items that string
-            ' is what reaches the database search.
-            strSelectedInstanceName = CStr(tmpListboxItem.Content)
+            ' The Tag holds the real instance name, which may be blank even when the item shows the
+            ' 29914 string.
+            strSelectedInstanceName = CStr(tmpListboxItem.Tag)
 
             'Retrieve the list of databases for that sql server instance from the database
             If SEARCH_SQL_SERVER_REPOSITORY_DATABASES(strSelectedServerName, strSelectedInstanceName, lstDatabases) > -1 Then
@@ -358,6 +358,10 @@ Partial Public Class MessageLogPage2
         'Clear the filters below the databases
         CLEAR_FILTERING_OPTIONS(3)
 
+        'Reset the date and severity filters
+        m_strDateFilterDateCode = ""
+        m_strMessageSeverity = ""
+
         'If a database is selected
         If clstDatabases.SelectedIndex > 0 Then
 
@@ -384,6 +388,9 @@ Partial Public Class MessageLogPage2
                     DISPLAY_MESSAGE(StringResolver.GetString(17745), StringResolver.GetString(29174))
                     Exit Sub
                 End If
+
+                'Empty the list before it receives the date codes
+                lstHistoryRecords.Clear()
 
                 'Retrieve the dates available for filtering
                 If SEARCH_REPOSITORY_DATE_FILTERS(m_intSelecteddatabaseId, lstHistoryRecords) > 0 Then
@@ -720,6 +727,9 @@ Partial Public Class MessageLogPage2
                 DISPLAY_MESSAGE(StringResolver.GetString(17747), StringResolver.GetString(30246))
             End If
 
+        Else
+            'Allow page requests again
+            m_bIsFilteringByPage = False
         End If
 
     End Sub
@@ -938,6 +948,8 @@ Partial Public Class MessageLogPage2
 
             '''INITIALIZE A NEW LISTBOX ITEM FOR EACH STRING
             itm = New ListBoxItem
+            'Keep the real name of the instance
+            itm.Tag = strSqlServerInstanceName
             'Set the name of the instance
             If strSqlServerInstanceName.Trim.Length = 0 Then
                 ' Blank or whitespace names get a display text so the item is not empty.
