@@ -316,12 +316,14 @@ Partial Public Class RepositoryManagementPage
                     If LoadExistingRepositoryObjectList(arrListOfExistingRepositories) > -1 Then
                         If arrListOfExistingRepositories.Count > 0 Then
                             PopulateExistingRepositoriesListBox(arrListOfExistingRepositories)
+                            Me.clstExistingRepositories.IsEnabled = True
 
                         Else
                             Me.clstExistingRepositories.IsEnabled = False
                         End If
 
                         ResetRepositoryDefinitionScreen()
+                        _intRepositoryKey = 0
 
                         ' Only when the saved repository is the current one is the stored setting
                         ' refreshed. Other names count as success.
@@ -393,7 +395,7 @@ Partial Public Class RepositoryManagementPage
         conSourceControlRepositoryStructure = DirectCast(oSettingsStore.ExtraValue, RepositoryDefinitionStructure)
 
         'Don't attempt to delete an item of the actual instance is selected.
-        If clstExistingRepositories.SelectedIndex = 0 Then
+        If clstExistingRepositories.SelectedIndex <= 0 Then
             ShowMessage(Messager.fstrERROR, StringResolver.GetString(21282))
             Exit Sub
         End If
