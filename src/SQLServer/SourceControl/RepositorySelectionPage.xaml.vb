@@ -55,7 +55,7 @@ Partial Public Class RepositorySelectionPage
                 Me.populateGrid(_records)
             Else
                 ' no records
-                Me.currentlySelectedRepository(TBL_CORRUPTED)
+                Me.populateGrid(_records)
             End If
         Else
             ' Table is corrupt / bad
