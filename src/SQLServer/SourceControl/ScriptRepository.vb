@@ -121,7 +121,7 @@ Namespace SQLServer.SourceControl
 			Dim larParameters As ArrayList
 			Dim lstrSQLStatement As System.Text.StringBuilder
 			Dim lclsDataAccess As SqlCeDataAccess
-			Dim lrdrScripts As SqlCeDataReader
+			Dim lrdrScripts As SqlCeDataReader = Nothing
 			Dim lprmDatabaseKey As QueryParameter
 			Dim lstrucScript As Structures.SMO.SqlScriptStructure
 			Dim lintRecordCount As Integer = 0
@@ -207,6 +207,12 @@ Namespace SQLServer.SourceControl
 				lintReturnValue = lintRecordCount
 
 			Catch ex As Exception
+
+				'*	Close the result set if it was opened
+				If lrdrScripts IsNot Nothing Then
+					lrdrScripts.Close()
+					lrdrScripts.Dispose()
+				End If
 
 				'*	Log Error
 				LogModuleError(pintDatabaseKey, _
