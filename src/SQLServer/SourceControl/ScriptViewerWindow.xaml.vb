@@ -92,7 +92,11 @@ Public Class ScriptViewerWindow
         xmlTextReader.DtdProcessing = DtdProcessing.Prohibit
 
         ' DESIGN-TIME with XmlReader created from anything.xshd 
-        aeteDatabaseObjectScript.SyntaxHighlighting = ICSharpCode.AvalonEdit.Highlighting.Xshd.HighlightingLoader.Load(xmlTextReader, ICSharpCode.AvalonEdit.Highlighting.HighlightingManager.Instance)
+        Try
+            aeteDatabaseObjectScript.SyntaxHighlighting = ICSharpCode.AvalonEdit.Highlighting.Xshd.HighlightingLoader.Load(xmlTextReader, ICSharpCode.AvalonEdit.Highlighting.HighlightingManager.Instance)
+        Finally
+            xmlTextReader.Close()
+        End Try
         aeteDatabaseObjectScript.TextArea.IndentationStrategy = New DefaultIndentationStrategy()
 
     End Sub
