@@ -268,6 +268,11 @@ Partial Public Class DatabaseObjectImportPage
     ''' </summary>
     Private Sub GetSelectedRepositories_Handler(ByVal sender As System.Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs) Handles clstDatabases.SelectionChanged
 
+        ' While an import runs the worker owns the control state and restores it when it ends.
+        If imgWaitSpinner.Visibility = System.Windows.Visibility.Visible Then
+            Return
+        End If
+
         Me.DisableAllCheckbox()
         Me.DisableControl(4)
         Me.DisableAllCheckbox()
