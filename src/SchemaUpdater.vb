@@ -117,7 +117,7 @@ Friend Class SchemaUpdater
         Dim lalstParameters As ArrayList
         Dim lstrSql As System.Text.StringBuilder
         Dim lclsSqlDatabaseOperations As SqlCeDataAccess
-        Dim lsqlData As SqlCeDataReader
+        Dim lsqlData As SqlCeDataReader = Nothing
         Dim lsqlType_Where As QueryParameter
         Dim lstcSqlScript As SqlScriptStructure
 
@@ -198,6 +198,13 @@ Friend Class SchemaUpdater
 
             Call insert_MessageLog_Message(iointDatabaseConnectionKey, StringResolver.GetString(17747), StringResolver.GetString(15103), StringResolver.GetString(12656), StringResolver.GetString(14989), ex.Message, ex.StackTrace)
             Return -1
+
+        Finally
+
+            If lsqlData IsNot Nothing Then
+                lsqlData.Close()
+                lsqlData.Dispose()
+            End If
 
         End Try
 
