@@ -74,7 +74,7 @@ Friend Class ScriptApplier
             'do the database call
             lobj_Result = lds_DataSetResult.QueryScalarWithParameters(m_st_ConfigFilePath, lstb_SQLBuilder.ToString.Trim, larr_Parameters)
 
-            If lobj_Result.Equals(DBNull.Value) = False Then
+            If lobj_Result IsNot Nothing AndAlso lobj_Result.Equals(DBNull.Value) = False Then
                 argdt_CreationDate = Convert.ToDateTime(lobj_Result)
                 Return 0
             End If
@@ -105,7 +105,7 @@ Friend Class ScriptApplier
         Dim lstb_SQLBuilder As StringBuilder
         Dim lds_DataSetResult As SqlCeDataAccess
         Dim lds_Parameter As QueryParameter
-        Dim lobj_Result As SqlCeDataReader
+        Dim lobj_Result As SqlCeDataReader = Nothing
         Dim lstruct_ScriptStructure As SqlScriptStructure
         Dim li_ReturnValue As Integer = 0
 
@@ -184,6 +184,12 @@ Friend Class ScriptApplier
             Log_Error(argConnectionKey, StringResolver.GetString(17747), StringResolver.GetString(33194), StringResolver.GetString(65491), _
                       StringResolver.GetString(33130), ex.Message, ex.StackTrace)
             li_Return_Code = -1
+
+        Finally
+            If lobj_Result IsNot Nothing Then
+                lobj_Result.Close()
+                lobj_Result.Dispose()
+            End If
 
         End Try
 
