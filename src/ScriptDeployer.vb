@@ -322,7 +322,7 @@ Friend Class ScriptDeployer
         Dim vParamArray As ArrayList
         Dim vParameter As QueryParameter
         Dim vClass As SqlCeDataAccess
-        Dim vSqlServerDataReader As SqlCeDataReader
+        Dim vSqlServerDataReader As SqlCeDataReader = Nothing
         Dim vSqlServerDataObject As SqlScriptStructure
         Dim vFileCount As Integer = 0
 
@@ -396,6 +396,7 @@ Friend Class ScriptDeployer
             Return vFileCount
 
         Catch vException As Exception
+            If vSqlServerDataReader IsNot Nothing Then vSqlServerDataReader.Dispose()
             Me.WriteComment(pConfigurationKey,
                             StringResolver.GetString(17747),
                             StringResolver.GetString(7674),
