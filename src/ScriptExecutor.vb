@@ -131,8 +131,8 @@ Friend Class ScriptExecutor
         SQLParameter.Value = DatabaseConnectionKey
         SQLParameters.Add(SQLParameter)
 
+        Dim SQLScriptReader As Data.SqlServerCe.SqlCeDataReader = Nothing
         Try
-            Dim SQLScriptReader As Data.SqlServerCe.SqlCeDataReader
 
             SQLScriptReader = l_SQL_SCRIPT_DAL.QueryReaderWithParameters(_engineRHCSN, SQL.ToString.Trim, SQLParameters)
 
@@ -154,6 +154,10 @@ Friend Class ScriptExecutor
 
         Catch Exception As Exception
             Call LogCommonMessage(DatabaseConnectionKey, StringResolver.GetString(17747), StringResolver.GetString(56808), StringResolver.GetString(55331), StringResolver.GetString(56766), Exception.Message, Exception.StackTrace)
+            If SQLScriptReader IsNot Nothing Then
+                SQLScriptReader.Close()
+                SQLScriptReader.Dispose()
+            End If
         End Try
 
         Return -1
