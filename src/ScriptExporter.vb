@@ -140,10 +140,10 @@ Friend Class ScriptExporter
 
 			' The result of logging is ignored, so -1 is returned even if the log insert fails.
 			Call LogMessage(DatabaseConnectionStructure.KEY,
-							"ScriptExporter",
-							"CountModifiedTriggers",
 							"[ERROR]",
 							"[END_ERROR_MESSAGE]",
+							"ScriptExporter",
+							"CountModifiedTriggers",
 							ex.Message,
 							ex.StackTrace)
 
@@ -313,10 +313,10 @@ Friend Class ScriptExporter
 		Catch ex As Exception
 
 			Call LogMessage(DatabaseConnectionStructure.KEY,
-							"ScriptExporter",
-							"ExportTableScripts",
 							"[ERROR]",
 							"[END_ERROR_MESSAGE]",
+							"ScriptExporter",
+							"ExportTableScripts",
 							ex.Message,
 							ex.StackTrace)
 
