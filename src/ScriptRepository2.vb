@@ -147,7 +147,7 @@ Friend Class ScriptRepository2
         currentSqlParameterInt.Value = pDatabaseConnectionKey
         currentSqlParameters.Add(currentSqlParameterInt)
 
-        Dim reader As SqlCeDataReader
+        Dim reader As SqlCeDataReader = Nothing
 
         Try
             ' A new data access object is created for each call, and nothing is shared between
@@ -172,11 +172,15 @@ Friend Class ScriptRepository2
             End While
 
             reader.Close()
-            ' The reader is closed and disposed only on the success path, after all rows have been
-            ' copied into the list.
+            ' The reader is closed and disposed after all rows have been copied into the list, or
+            ' in the catch when a row fails.
             reader.Dispose()
             Return currentNumberOfElements
         Catch currentException As Exception
+            If reader IsNot Nothing Then
+                reader.Close()
+                reader.Dispose()
+            End If
             AddEventLog(pDatabaseConnectionKey, _
                        StringResolver.GetString(17747), _
                        StringResolver.GetString(37472), _
