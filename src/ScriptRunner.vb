@@ -123,7 +123,7 @@ Friend Class ScriptRunner
 		Dim lstrSQLStatement As StringBuilder
 		Dim lclsDataAccess As SqlCeDataAccess
 		Dim lstrParam As QueryParameter
-		Dim lreaReader As SqlCeDataReader
+		Dim lreaReader As SqlCeDataReader = Nothing
 		Dim lintCounter As Integer = 0
 
 		' Setup SQL Statement 
@@ -201,6 +201,11 @@ Friend Class ScriptRunner
 			Return lintCounter
 
 		Catch lexError As Exception
+
+			If lreaReader IsNot Nothing Then
+				lreaReader.Close()
+				lreaReader.Dispose()
+			End If
 
 			Me.LogError(vintConnectionKey, _
 			 StringResolver.GetString(17747), _
