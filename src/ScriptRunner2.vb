@@ -128,9 +128,10 @@ Friend Class ScriptRunner2
         objParam.Value = pFields.Field2
         objDBParams.Add(objParam)
 
+        Dim objDataReader As SqlServerCe.SqlCeDataReader = Nothing
+
         Try
 
-            Dim objDataReader As SqlServerCe.SqlCeDataReader = Nothing
             objDataReader = objDataAccess.QueryReaderWithParameters(objConnectionString, objSqlStatement.ToString().Trim(), objDBParams)
 
             While objDataReader.Read()
@@ -192,6 +193,10 @@ Friend Class ScriptRunner2
             ' A return of -1 means failure. Any other value is the number of entries, which can be
             ' 0.
             Return -1
+        Finally
+            If Not objDataReader Is Nothing Then
+                objDataReader.Dispose()
+            End If
         End Try
         Return intCount
     End Function
