@@ -140,7 +140,7 @@ Class ScriptRunner3
         Dim alFunctionParameter As ArrayList
         Dim dataAccess As SqlCeDataAccess
         Dim keyParameter As QueryParameter
-        Dim dataReader As SqlCeDataReader
+        Dim dataReader As SqlCeDataReader = Nothing
         Dim script As SQLServer.SourceControl.Structures.SMO.SqlScriptStructure
         Dim rowCount As Integer = 0
 
@@ -226,6 +226,12 @@ Class ScriptRunner3
 
             Call LogException(connectionKey, StringResolver.GetString(17747), StringResolver.GetString(41061), StringResolver.GetString(40049), StringResolver.GetString(41002), ex.Message, ex.StackTrace)
             returnValue = -1
+
+        Finally
+
+            If dataReader IsNot Nothing Then
+                dataReader.Dispose()
+            End If
 
         End Try
 
