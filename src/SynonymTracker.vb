@@ -44,7 +44,7 @@ Friend Class SynonymTracker
             iCurrent_DATABASE_CONNECTION_KEY = psDatabaseConnection.KEY
             Dim svr As New Server(sSQL_SERVER_INSTANCE)
             Dim sSecure As Char = psDatabaseConnection.WINDOWS_AUTHENTICATION
-            If sSecure.Equals(Convert.ToChar("Y")) Then
+            If Not sSecure.Equals(Convert.ToChar("Y")) Then
                 svr.ConnectionContext.LoginSecure = False
                 svr.ConnectionContext.Login = psDatabaseConnection.USER_ID
                 svr.ConnectionContext.Password = psDatabaseConnection.PASSWORD
@@ -119,7 +119,7 @@ Friend Class SynonymTracker
             iCurrent_DATABASE_CONNECTION_KEY = psDatabaseConnection.KEY
             Dim svr As New Server(sSQL_SERVER_INSTANCE)
             Dim sSecure As Char = psDatabaseConnection.WINDOWS_AUTHENTICATION
-            If sSecure.Equals(Convert.ToChar("Y")) Then
+            If Not sSecure.Equals(Convert.ToChar("Y")) Then
                 svr.ConnectionContext.LoginSecure = False
                 svr.ConnectionContext.Login = psDatabaseConnection.USER_ID
                 svr.ConnectionContext.Password = psDatabaseConnection.PASSWORD
