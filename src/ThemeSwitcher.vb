@@ -25,7 +25,7 @@ Class ThemeSwitcher
 
     End Sub
 
-    Private Sub UpdateThemeLight()
+    Private Sub UpdateThemeDark()
 
         Dim grid_control As Border
         Dim label_control As Label
@@ -58,7 +58,7 @@ Class ThemeSwitcher
 
     End Sub
 
-    Private Sub UpdateThemeDark()
+    Private Sub UpdateThemeLight()
 
         Dim grid_control As Border
         Dim label_control As Label
