@@ -163,7 +163,7 @@ Friend Class ScriptDeployer2
         Try
             oResult = oData.QueryScalarWithParameters(Me._CurrentModuleName, oSql.ToString.Trim, oParams)
 
-            If Not oResult.Equals(DBNull.Value) Then
+            If oResult IsNot Nothing AndAlso Not oResult.Equals(DBNull.Value) Then
                 SqlModuleCreatedOn = Convert.ToDateTime(oResult)
                 Return (0)
             End If
@@ -196,7 +196,7 @@ Friend Class ScriptDeployer2
         Dim oSql As StringBuilder
         Dim oData As SqlCeDataAccess
         Dim iCount As Integer = 0
-        Dim oReader As SqlCeDataReader
+        Dim oReader As SqlCeDataReader = Nothing
         Dim oKeyParam As QueryParameter
         Dim oScript As Structures.SMO.SqlScriptStructure
 
@@ -265,6 +265,10 @@ Friend Class ScriptDeployer2
 
             iReturn = iCount
         Catch ex As Exception
+            If oReader IsNot Nothing Then
+                oReader.Close()
+                oReader.Dispose()
+            End If
             Me.vl_LogMessage(DatabaseConnectionKey, _
                              StringResolver.GetString(17747), _
                              StringResolver.GetString(54492), _
