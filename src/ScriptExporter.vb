@@ -66,9 +66,9 @@ Friend Class ScriptExporter
 
 			WINDOWS_AUTHENTICATION = DatabaseConnectionStructure.WINDOWS_AUTHENTICATION
 
-			' Only "Y" signs in with the stored user ID and password. Any other value signs in
-			' with the Windows identity of the running process.
-			If WINDOWS_AUTHENTICATION.Equals(Convert.ToChar("Y")) Then
+			' "Y" signs in with the Windows identity of the running process. Any other value signs
+			' in with the stored user ID and password.
+			If Not WINDOWS_AUTHENTICATION.Equals(Convert.ToChar("Y")) Then
 
 				SERVER_OBJECT.ConnectionContext.LoginSecure = False
 				SERVER_OBJECT.ConnectionContext.Login = DatabaseConnectionStructure.USER_ID
@@ -209,7 +209,7 @@ Friend Class ScriptExporter
 
 			WINDOWS_AUTHENTICATION = DatabaseConnectionStructure.WINDOWS_AUTHENTICATION
 
-			If WINDOWS_AUTHENTICATION.Equals(Convert.ToChar("Y")) Then
+			If Not WINDOWS_AUTHENTICATION.Equals(Convert.ToChar("Y")) Then
 
 				SQL_SERVER_INSTANCE_LOGIN_CONNECTION_TESTER_SERVER.ConnectionContext.LoginSecure = False
 				SQL_SERVER_INSTANCE_LOGIN_CONNECTION_TESTER_SERVER.ConnectionContext.Login = DatabaseConnectionStructure.USER_ID
