@@ -278,7 +278,7 @@ Friend Class UserDefinedTypeScripter
             Return 0
 
         Catch Ex As Exception
-            Call SqlModuleMessageLogData(DatabaseConnectionStructureData.KEY, Global.My.Resources.CommonConstants.APPLICATION_NAME, Global.My.Resources.CommonConstants.CLASS_NAME_MODULE_SCRIPT, Global.My.Resources.CommonConstants.FUNCTION_NAME_MODULE_READ, Global.My.Resources.CommonConstants.MESSAGE_TYPE_CODE_ERROR_SCRIPT, Ex.Message, Ex.StackTrace)
+            Call SqlModuleMessageLogData(DatabaseConnectionStructureData.KEY, Global.My.Resources.CommonConstants.MESSAGE_TYPE_CODE_ERROR_SCRIPT, Global.My.Resources.CommonConstants.APPLICATION_NAME, Global.My.Resources.CommonConstants.CLASS_NAME_MODULE_SCRIPT, Global.My.Resources.CommonConstants.FUNCTION_NAME_MODULE_READ, Ex.Message, Ex.StackTrace)
 
             Return -1
         End Try
