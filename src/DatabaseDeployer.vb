@@ -64,8 +64,7 @@ Class DatabaseDeployer
 
             result = dataAccess.QueryScalarWithParameters(connectionString, sql.ToString.Trim, parameters)
 
-            ' A Nothing result would throw here, so it is logged and reported as -1, not -2.
-            If result.Equals(DBNull.Value) = False Then
+            If result IsNot Nothing AndAlso result.Equals(DBNull.Value) = False Then
                 lastRunDate = Convert.ToDateTime(result)
                 Return 0
             Else

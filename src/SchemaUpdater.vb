@@ -90,7 +90,7 @@ Friend Class SchemaUpdater
             lobjResult = lclsSqlDatabaseOperations.QueryScalarWithParameters(mstrConnectionString, lstrSql.ToString().Trim(), lalstParameters)
 
             'Verify there is data, if not return -2.
-            If lobjResult.Equals(DBNull.Value) = False Then
+            If lobjResult IsNot Nothing AndAlso lobjResult.Equals(DBNull.Value) = False Then
                 oodttSqlCreationDate = Convert.ToDateTime(lobjResult)
             Else
                 Return -2

@@ -286,7 +286,7 @@ Friend Class ScriptDeployer
         Try
             vResult = vClass.QueryScalarWithParameters(Me.mDataPath, vSQL.ToString().Trim, vParamArray)
 
-            If Not vResult.Equals(DBNull.Value) Then
+            If vResult IsNot Nothing AndAlso Not vResult.Equals(DBNull.Value) Then
                 pCreationDate = Convert.ToDateTime(vResult)
                 Return 0
             End If

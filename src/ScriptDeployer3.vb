@@ -67,9 +67,9 @@ Friend Class ScriptDeployer3
         Try
 
             scalarValue = objectDataAccess.QueryScalarWithParameters(innerDbFilename, sqlToExec.ToString.Trim, inputParameters)
-            ' A DBNull result means no date is stored for this database and module. It returns -2
+            ' A Nothing or DBNull result means no date is stored for this database and module. It returns -2
             ' and leaves lastUpdateDate unchanged.
-            If scalarValue.Equals(DBNull.Value) = False Then
+            If scalarValue IsNot Nothing AndAlso scalarValue.Equals(DBNull.Value) = False Then
                 lastUpdateDate = System.Convert.ToDateTime(scalarValue)
             Else
                 Return -2

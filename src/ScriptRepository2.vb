@@ -66,9 +66,8 @@ Friend Class ScriptRepository2
         Try
             currentResult = currentFwkDataAccess.QueryScalarWithParameters(Me.connectionString, currentCommand.ToString.Trim, currentParameters)
             ' Returns 0 and sets pCreationDate only when a value comes back. If the query yields
-            ' DBNull, -2 is returned and pCreationDate keeps whatever the caller passed in. If the
-            ' call returns Nothing, the Equals call throws, and the catch logs it and returns -1.
-            If Not currentResult.Equals(DBNull.Value) Then
+            ' Nothing or DBNull, -2 is returned and pCreationDate keeps whatever the caller passed in.
+            If currentResult IsNot Nothing AndAlso Not currentResult.Equals(DBNull.Value) Then
                 pCreationDate = Convert.ToDateTime(currentResult)
                 Return 0
             Else

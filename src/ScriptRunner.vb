@@ -82,9 +82,9 @@ Friend Class ScriptRunner
 			' Get object
 			lobjReturn = lclsDataAccess.QueryScalarWithParameters(mstrConnectionString, lstrSQLStatement.ToString.Trim, larrParams)
 
-			' Success returns 0, no stored date returns -2, and any exception returns -1. If the
-			' call returns Nothing, Equals throws and the Catch returns -1 rather than -2.
-			If Not lobjReturn.Equals(DBNull.Value) Then
+			' Success returns 0, no stored date (Nothing or DBNull) returns -2, and any exception
+			' returns -1.
+			If lobjReturn IsNot Nothing AndAlso Not lobjReturn.Equals(DBNull.Value) Then
 				' return from database
 				vdatVersionDate = Convert.ToDateTime(lobjReturn)
 			Else

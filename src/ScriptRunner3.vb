@@ -103,9 +103,9 @@ Class ScriptRunner3
             ' text.
             dateValue = dataAccess.QueryScalarWithParameters(msConnectionString, SQLStatement.ToString().Trim(), alFunctionParameter)
 
-            ' A DBNull result means there is no recorded date and gives -2. lastRunDate is
+            ' A Nothing or DBNull result means there is no recorded date and gives -2. lastRunDate is
             ' assigned only when 0 is returned; otherwise the caller's value is left unchanged.
-            If Not dateValue.Equals(DBNull.Value) Then
+            If dateValue IsNot Nothing AndAlso Not dateValue.Equals(DBNull.Value) Then
                 lastRunDate = Convert.ToDateTime(dateValue)
                 Return 0
             End If

@@ -81,7 +81,7 @@ Namespace SQLServer.SourceControl
 
 				'*	Get the last update date
 				lobjLastUpdateDate = lclsDataAccess.QueryScalarWithParameters(mstrApplicationPath, lstrSQLStatement.ToString.Trim, larParameters)
-				If Not lobjLastUpdateDate.Equals(DBNull.Value) Then
+				If lobjLastUpdateDate IsNot Nothing AndAlso Not lobjLastUpdateDate.Equals(DBNull.Value) Then
 					pdteLastUpdateDate = Convert.ToDateTime(lobjLastUpdateDate)
 					' A return of -2 keeps "no date recorded" apart from the logged failure (-1),
 					' so callers can treat the first case as a fresh module.
