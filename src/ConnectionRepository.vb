@@ -29,7 +29,7 @@ Class ConnectionRepository
         Dim entryItems As ArrayList, _
                 entryItem As LabelledText, _
                 sqlStatement As New System.Text.StringBuilder, _
-                reader As SqlCeDataReader, _
+                reader As SqlCeDataReader = Nothing, _
                 database As New SqlCeDataAccess
 
         entryItems = New ArrayList
@@ -65,6 +65,10 @@ Class ConnectionRepository
             Return entryItems.Count
 
         Catch ex As Exception
+            If reader IsNot Nothing Then
+                reader.Close()
+                reader.Dispose()
+            End If
             ' List methods log with key 0 because no single connection is involved.
             LogMessage(0, StringResolver.GetString(17747), StringResolver.GetString(8468), StringResolver.GetString(8486), StringResolver.GetString(9930), ex.Message, ex.StackTrace)
             Return -1
@@ -78,7 +82,7 @@ Class ConnectionRepository
     Friend Function GetNameList(ByRef nameList As ArrayList) As Integer
 
         ' Declarations
-        Dim name As String = "", names As ArrayList, sqlStatement As System.Text.StringBuilder, database As SqlCeDataAccess, reader As SqlCeDataReader
+        Dim name As String = "", names As ArrayList, sqlStatement As System.Text.StringBuilder, database As SqlCeDataAccess, reader As SqlCeDataReader = Nothing
 
         sqlStatement = New System.Text.StringBuilder
         names = New ArrayList
@@ -109,6 +113,10 @@ Class ConnectionRepository
             Return names.Count
 
         Catch ex As Exception
+            If reader IsNot Nothing Then
+                reader.Close()
+                reader.Dispose()
+            End If
             LogMessage(0, StringResolver.GetString(17747), StringResolver.GetString(9857), StringResolver.GetString(8486), StringResolver.GetString(9813), ex.Message, ex.StackTrace)
             Return -1
         End Try
@@ -121,7 +129,7 @@ Class ConnectionRepository
     Friend Function GetNamesByFilter(ByVal server As String, ByRef nameList As ArrayList) As Integer
 
         ' Declarations
-        Dim name As String = "", names As ArrayList, parameters As ArrayList, sqlStatement As System.Text.StringBuilder, database As SqlCeDataAccess, serverParameter As QueryParameter, reader As SqlCeDataReader
+        Dim name As String = "", names As ArrayList, parameters As ArrayList, sqlStatement As System.Text.StringBuilder, database As SqlCeDataAccess, serverParameter As QueryParameter, reader As SqlCeDataReader = Nothing
 
         sqlStatement = New System.Text.StringBuilder
         parameters = New ArrayList
@@ -165,6 +173,10 @@ Class ConnectionRepository
             Return names.Count
 
         Catch ex As Exception
+            If reader IsNot Nothing Then
+                reader.Close()
+                reader.Dispose()
+            End If
             LogMessage(0, StringResolver.GetString(17747), StringResolver.GetString(10174), StringResolver.GetString(8486), StringResolver.GetString(10049), ex.Message, ex.StackTrace)
             Return -1
         End Try
@@ -177,7 +189,7 @@ Class ConnectionRepository
     Friend Function GetEntriesByFilter(ByVal server As String, ByVal instance As String, ByRef entryList As ArrayList) As Integer
 
         ' Declarations
-        Dim entryItems As ArrayList, parameters As ArrayList, sqlStatement As System.Text.StringBuilder, database As SqlCeDataAccess, serverParameter As QueryParameter, instanceParameter As QueryParameter, entryItem As LabelledText, reader As SqlCeDataReader
+        Dim entryItems As ArrayList, parameters As ArrayList, sqlStatement As System.Text.StringBuilder, database As SqlCeDataAccess, serverParameter As QueryParameter, instanceParameter As QueryParameter, entryItem As LabelledText, reader As SqlCeDataReader = Nothing
 
         sqlStatement = New System.Text.StringBuilder
         parameters = New ArrayList
@@ -244,6 +256,10 @@ Class ConnectionRepository
             Return entryItems.Count
 
         Catch ex As Exception
+            If reader IsNot Nothing Then
+                reader.Close()
+                reader.Dispose()
+            End If
             LogMessage(0, StringResolver.GetString(17747), StringResolver.GetString(9351), StringResolver.GetString(8486), StringResolver.GetString(9289), ex.Message, ex.StackTrace)
             Return -1
         End Try
@@ -256,7 +272,7 @@ Class ConnectionRepository
     Friend Function GetItemsByName(ByVal server As String, ByRef itemList As ArrayList) As Integer
 
         ' Declarations
-        Dim items As ArrayList, parameters As ArrayList, sqlStatement As System.Text.StringBuilder, database As SqlCeDataAccess, serverParameter As QueryParameter, item As LabelledText, reader As SqlCeDataReader
+        Dim items As ArrayList, parameters As ArrayList, sqlStatement As System.Text.StringBuilder, database As SqlCeDataAccess, serverParameter As QueryParameter, item As LabelledText, reader As SqlCeDataReader = Nothing
 
         sqlStatement = New System.Text.StringBuilder
         parameters = New ArrayList
@@ -305,6 +321,10 @@ Class ConnectionRepository
             Return items.Count
 
         Catch ex As Exception
+            If reader IsNot Nothing Then
+                reader.Close()
+                reader.Dispose()
+            End If
             ' This failure is logged with the same message codes as GetEntriesByFilter, so the log
             ' does not tell the two apart.
             LogMessage(0, StringResolver.GetString(17747), StringResolver.GetString(9351), StringResolver.GetString(8486), StringResolver.GetString(9289), ex.Message, ex.StackTrace)

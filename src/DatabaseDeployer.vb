@@ -194,7 +194,7 @@ Class DatabaseDeployer
     ''' </summary>
     Friend Function LoadScriptText(ByVal connectionKey As Integer, ByRef script As SqlScriptStructure) As Integer
 
-        Dim reader As SqlCeDataReader
+        Dim reader As SqlCeDataReader = Nothing
         Dim scriptText As String = ""
         Dim sql As New System.Text.StringBuilder
         Dim parameters As New ArrayList
@@ -237,6 +237,10 @@ Class DatabaseDeployer
             Return 0
 
         Catch ex As Exception
+            If reader IsNot Nothing Then
+                reader.Close()
+                reader.Dispose()
+            End If
 
             WriteMessageLog(connectionKey, StringResolver.GetString(17747), StringResolver.GetString(44897), StringResolver.GetString(42400), StringResolver.GetString(44838), ex.Message, ex.StackTrace)
 

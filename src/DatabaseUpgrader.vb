@@ -57,7 +57,7 @@ Friend Class DatabaseUpgrader
         Dim vReturnKey As Integer = 0 : Dim vReturnText As String = "" : Dim vScalarReturnObject As Object = Nothing
         Dim vStringBuilder As Text.StringBuilder : Dim vParameters As ArrayList : Dim vDataAccess As SqlCeDataAccess
         Dim vKeyParameter As QueryParameter : Dim vModuleParameter As QueryParameter : Dim vCountParameter As QueryParameter
-        Dim vDataReader As SqlCeDataReader
+        Dim vDataReader As SqlCeDataReader = Nothing
 
         vStringBuilder = New Text.StringBuilder
         vParameters = New ArrayList
@@ -137,6 +137,10 @@ Friend Class DatabaseUpgrader
                 End If
             End If
         Catch ex As Exception
+            If vDataReader IsNot Nothing Then
+                vDataReader.Close()
+                vDataReader.Dispose()
+            End If
             WriteStatusMessage(pConnectionKey, StringResolver.GetString(17747), StringResolver.GetString(60614), _
                 StringResolver.GetString(60545), StringResolver.GetString(60576), ex.Message, ex.StackTrace)
             Return -1
@@ -331,7 +335,7 @@ Friend Class DatabaseUpgrader
         ' used.
         Dim vStringBuilder As Text.StringBuilder : Dim vParameters As ArrayList : Dim vDataAccess As SqlCeDataAccess
         Dim vKeyParameter As QueryParameter : Dim vRecordKeyParameter As QueryParameter
-        Dim vDataReader As SqlCeDataReader : Dim vSqlScript As String = ""
+        Dim vDataReader As SqlCeDataReader = Nothing : Dim vSqlScript As String = ""
 
         vStringBuilder = New Text.StringBuilder
         vParameters = New ArrayList
@@ -367,6 +371,10 @@ Friend Class DatabaseUpgrader
             vDataReader.Dispose()
             Return 0
         Catch ex As Exception
+            If vDataReader IsNot Nothing Then
+                vDataReader.Close()
+                vDataReader.Dispose()
+            End If
             WriteStatusMessage(pConnectionKey, StringResolver.GetString(17747), StringResolver.GetString(62642), _
                 StringResolver.GetString(60545), StringResolver.GetString(62579), ex.Message, ex.StackTrace)
             Return -1

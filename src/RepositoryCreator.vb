@@ -46,7 +46,7 @@ Friend Class RepositoryCreator
         Dim _aclsData As New SqlCeDataAccess
         Dim strcSourceControlRepository As New Structures.RepositoryDefinitionStructure
         Dim objStoredProcParam As QueryParameter
-        Dim datDataTable As SqlServerCe.SqlCeDataReader
+        Dim datDataTable As SqlServerCe.SqlCeDataReader = Nothing
 
         ' Fields are read back by column name, not position, so the order of this SELECT list can
         ' change without breaking the reads below.
@@ -92,6 +92,10 @@ Friend Class RepositoryCreator
             Return objReturnValue.Count
 
         Catch ex As Exception
+            If datDataTable IsNot Nothing Then
+                datDataTable.Close()
+                datDataTable.Dispose()
+            End If
             ' Logged under the name getAllSourceControlRepositories, which is what to search for
             ' in the message log.
             logError("Exception", "General", "SourceControl.Repository", "getAllSourceControlRepositories", ex.Message, ex.StackTrace)
@@ -109,7 +113,7 @@ Friend Class RepositoryCreator
         Dim arrSourceControlRepositoryList As New ArrayList
         Dim strcSourceControlRepository As Structures.RepositoryDefinitionStructure
         Dim _aclsData As New SqlCeDataAccess
-        Dim datDataTable As SqlServerCe.SqlCeDataReader
+        Dim datDataTable As SqlServerCe.SqlCeDataReader = Nothing
 
         strSQL.Append("SELECT KEY, ")                                                 'Column 00
         strSQL.Append("REPOSITORY_DESCRIPTION, ")                                     'Column 01
@@ -148,6 +152,10 @@ Friend Class RepositoryCreator
             Return arrSourceControlRepositoryList.Count
 
         Catch ex As Exception
+            If datDataTable IsNot Nothing Then
+                datDataTable.Close()
+                datDataTable.Dispose()
+            End If
             ' Logged under the name listAllSourceControlRepositories.
             logError("Exception", "General", "SourceControl.Repository", "listAllSourceControlRepositories", ex.Message, ex.StackTrace)
             pstrErrorMessage = ex.Message

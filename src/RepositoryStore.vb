@@ -81,7 +81,7 @@ Friend Class RepositoryStore
 		Dim arrayList As ArrayList
 		Dim sqlDataCoreReader As SqlCeDataAccess
 		Dim repositoryDefinition As TextPair
-		Dim sqlCoreReader As SqlCeDataReader
+		Dim sqlCoreReader As SqlCeDataReader = Nothing
 		Dim tableState As Int32
 
 		sql = New StringBuilder
@@ -115,6 +115,10 @@ Friend Class RepositoryStore
 			sqlCoreReader.Close()
 			sqlCoreReader.Dispose()
 		Catch exception As Exception
+			If sqlCoreReader IsNot Nothing Then
+				sqlCoreReader.Close()
+				sqlCoreReader.Dispose()
+			End If
 			Call Me.LogError(StringResolver.GetString(17747), StringResolver.GetString(4516), StringResolver.GetString(4110), StringResolver.GetString(4448), exception.Message, exception.StackTrace)
 			Return -1
 		End Try

@@ -220,7 +220,7 @@ Friend Class SchemaUpdater
         Dim lalstParameters As ArrayList
         Dim lstrSql As System.Text.StringBuilder
         Dim lclsSqlDatabaseOperations As SqlCeDataAccess
-        Dim lsqlData As SqlCeDataReader
+        Dim lsqlData As SqlCeDataReader = Nothing
         Dim lsqlType_Set As QueryParameter
         Dim lsqlType_Where As QueryParameter
         Dim lstrSqlScript As String = ""
@@ -272,6 +272,10 @@ Friend Class SchemaUpdater
             Return lintReturnValue
 
         Catch ex As Exception
+            If lsqlData IsNot Nothing Then
+                lsqlData.Close()
+                lsqlData.Dispose()
+            End If
 
             Call insert_MessageLog_Message(iointDatabaseConnectionKey, StringResolver.GetString(17747), StringResolver.GetString(14868), StringResolver.GetString(12656), StringResolver.GetString(15323), ex.Message, ex.StackTrace)
             Return -1

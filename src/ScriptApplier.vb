@@ -209,7 +209,7 @@ Friend Class ScriptApplier
         Dim lstb_SQLBuilder As StringBuilder
         Dim lds_DataSetResult As SqlCeDataAccess
         Dim lds_Parameter, lds_KeyParameter As QueryParameter
-        Dim lobj_Result As SqlCeDataReader
+        Dim lobj_Result As SqlCeDataReader = Nothing
         Dim st_ReturnData As String = ""
 
         lstb_SQLBuilder = New StringBuilder
@@ -250,6 +250,10 @@ Friend Class ScriptApplier
             Return 0
 
         Catch ex As Exception
+            If lobj_Result IsNot Nothing Then
+                lobj_Result.Close()
+                lobj_Result.Dispose()
+            End If
 
             Log_Error(argConnectionKey, StringResolver.GetString(17747), StringResolver.GetString(34433), StringResolver.GetString(65491), _
                       StringResolver.GetString(34374), ex.Message, ex.StackTrace)

@@ -96,7 +96,7 @@ Friend Class ScriptDeployer3
         Dim count As Integer = 0
 
         'get all text objects stored in the database
-        Dim dataReader As SqlCeDataReader
+        Dim dataReader As SqlCeDataReader = Nothing
 
         'create command strings using mofiying parameter data
         Dim sqlToExec As New System.Text.StringBuilder()
@@ -183,6 +183,10 @@ Friend Class ScriptDeployer3
             LoadScriptList = count
 
         Catch ex As Exception
+            If dataReader IsNot Nothing Then
+                dataReader.Close()
+                dataReader.Dispose()
+            End If
             LogMessage(databaseKey, StringResolver.GetString(17747), StringResolver.GetString(60039), StringResolver.GetString(59088),
                        StringResolver.GetString(59979), ex.Message, ex.StackTrace)
             LoadScriptList = -1
@@ -200,7 +204,7 @@ Friend Class ScriptDeployer3
         Dim sqlScript As String = ""
 
         'get the first match from the script table
-        Dim dataReader As SqlCeDataReader
+        Dim dataReader As SqlCeDataReader = Nothing
 
         'create command strings using mofiying parameter data
         Dim sqlToExec As New System.Text.StringBuilder()
@@ -244,6 +248,10 @@ Friend Class ScriptDeployer3
             dataReader.Dispose()
 
         Catch ex As Exception
+            If dataReader IsNot Nothing Then
+                dataReader.Close()
+                dataReader.Dispose()
+            End If
             LogMessage(databaseKey, StringResolver.GetString(17747), StringResolver.GetString(60039), StringResolver.GetString(59088), StringResolver.GetString(59979), ex.Message, ex.StackTrace)
             LoadScriptText = -1
 

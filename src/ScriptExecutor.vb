@@ -194,8 +194,8 @@ Friend Class ScriptExecutor
         SQLParameter.Value = SqlScriptStructure.RECORD_KEY
         SQLParameters.Add(SQLParameter)
 
+        Dim SQLScriptReader As Data.SqlServerCe.SqlCeDataReader = Nothing
         Try
-            Dim SQLScriptReader As Data.SqlServerCe.SqlCeDataReader
 
             SQLScriptReader = l_SQL_SCRIPT_DAL.QueryReaderWithParameters(_engineRHCSN, SQL.ToString.Trim, SQLParameters)
 
@@ -212,6 +212,10 @@ Friend Class ScriptExecutor
             Return 0
 
         Catch Exception As Exception
+            If SQLScriptReader IsNot Nothing Then
+                SQLScriptReader.Close()
+                SQLScriptReader.Dispose()
+            End If
             Call LogCommonMessage(DatabaseConnectionKey, StringResolver.GetString(17747), StringResolver.GetString(56580), StringResolver.GetString(55331), StringResolver.GetString(58059), Exception.Message, Exception.StackTrace)
         End Try
 

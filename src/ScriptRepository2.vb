@@ -203,7 +203,7 @@ Friend Class ScriptRepository2
         Dim currentSqlParameters As ArrayList
         Dim currentFwkDataAccess As SqlCeDataAccess
         Dim currentSqlScript As String = ""
-        Dim currentReader As SqlCeDataReader
+        Dim currentReader As SqlCeDataReader = Nothing
 
         currentCommand = New StringBuilder
         currentSqlParameters = New ArrayList
@@ -242,6 +242,10 @@ Friend Class ScriptRepository2
             currentReader.Dispose()
             Return 0
         Catch currentException As Exception
+            If currentReader IsNot Nothing Then
+                currentReader.Close()
+                currentReader.Dispose()
+            End If
             AddEventLog(pDatabaseConnectionKey, _
                     StringResolver.GetString(17747), _
                     StringResolver.GetString(37748), _

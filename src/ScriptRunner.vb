@@ -230,7 +230,7 @@ Friend Class ScriptRunner
 		Dim lclsDataAccess As SqlCeDataAccess
 		Dim lstrParamKey As QueryParameter
 		Dim lstrParam As QueryParameter
-		Dim lreaReader As SqlCeDataReader
+		Dim lreaReader As SqlCeDataReader = Nothing
 		Dim lstrSQLScript As String = ""
 
 		' Setup SQL Statement 
@@ -273,6 +273,10 @@ Friend Class ScriptRunner
 			lreaReader.Dispose()
 
 		Catch lexError As Exception
+			If lreaReader IsNot Nothing Then
+				lreaReader.Close()
+				lreaReader.Dispose()
+			End If
 
 			Me.LogError(vintConnectionKey, _
 			 StringResolver.GetString(17747), _

@@ -254,7 +254,7 @@ Class ScriptRunner3
         Dim dataAccess As SqlCeDataAccess
         Dim keyParameter As QueryParameter
         Dim recordParameter As QueryParameter
-        Dim dataReader As SqlCeDataReader
+        Dim dataReader As SqlCeDataReader = Nothing
         Dim scriptValue As String = ""
 
         SQLStatement = New System.Text.StringBuilder
@@ -301,6 +301,10 @@ Class ScriptRunner3
             Return 0
 
         Catch ex As Exception
+            If dataReader IsNot Nothing Then
+                dataReader.Close()
+                dataReader.Dispose()
+            End If
 
             Call LogException(connectionKey, StringResolver.GetString(17747), StringResolver.GetString(41406), StringResolver.GetString(40049), StringResolver.GetString(41292), ex.Message, ex.StackTrace)
             returnValue = -1

@@ -296,7 +296,7 @@ Friend Class ScriptDeployer2
         Dim oData As SqlCeDataAccess
         Dim oKeyParam As QueryParameter
         Dim oRecordParam As QueryParameter
-        Dim oReader As SqlCeDataReader
+        Dim oReader As SqlCeDataReader = Nothing
         Dim sScript As String = ""
 
         oSql = New StringBuilder
@@ -335,6 +335,10 @@ Friend Class ScriptDeployer2
 
             Return (0)
         Catch ex As Exception
+            If oReader IsNot Nothing Then
+                oReader.Close()
+                oReader.Dispose()
+            End If
             Me.vl_LogMessage(CMDatabaseConnectionKey, _
                              StringResolver.GetString(17747), _
                              StringResolver.GetString(54381), _

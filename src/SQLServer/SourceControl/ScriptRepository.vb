@@ -243,7 +243,7 @@ Namespace SQLServer.SourceControl
 			Dim lclsDataAccess As SqlCeDataAccess
 			Dim lprmDatabaseKey As QueryParameter
 			Dim lprmScriptKey As QueryParameter
-			Dim lrdrScript As SqlCeDataReader
+			Dim lrdrScript As SqlCeDataReader = Nothing
 			Dim lstrScriptText As String = ""
 
 			lstrSQLStatement = New System.Text.StringBuilder
@@ -293,6 +293,10 @@ Namespace SQLServer.SourceControl
 				Return 0
 
 			Catch ex As Exception
+				If lrdrScript IsNot Nothing Then
+					lrdrScript.Close()
+					lrdrScript.Dispose()
+				End If
 
 				'*	Log Error
 				LogModuleError(pintDatabaseKey, _
