@@ -125,6 +125,9 @@ Partial Public Class MessageLogPage2
                 'Add the pages to the selection
                 ADD_PAGES_SELECTION(intNumberOfRecords)
 
+                'Start from the first row
+                m_intCurrentMessageLogRow = 0
+
                 'Retrieve the first page of the message log
                 If SEARCH_REPOSITORY_ERROR_DETAILS(m_intSelecteddatabaseId, 0, m_strDateFilterDateCode, m_strMessageSeverity, arlMessageList) > -1 Then
                     If arlMessageList.Count > 0 Then
@@ -194,6 +197,9 @@ Partial Public Class MessageLogPage2
 
                 'Add the pages to the selection
                 ADD_PAGES_SELECTION(intNumberOfRecords)
+
+                'Start from the first row
+                m_intCurrentMessageLogRow = 0
 
                 'Retrieve the first page of the message log
                 If SEARCH_REPOSITORY_ERROR_DETAILS(m_intSelecteddatabaseId, 0, m_strDateFilterDateCode, m_strMessageSeverity, arlMessageList) > -1 Then
@@ -502,6 +508,9 @@ Partial Public Class MessageLogPage2
 
                 'Enable the deletion buttons
                 RESET_DELETION_BUTTONS()
+
+                'Start from the first row
+                m_intCurrentMessageLogRow = 0
 
                 'Display the first page of the message log
                 If SEARCH_REPOSITORY_ERROR_DETAILS(m_intSelecteddatabaseId, 0, m_strDateFilterDateCode, m_strMessageSeverity, lstHistoryRecords) > 0 Then
