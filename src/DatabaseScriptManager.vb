@@ -31,7 +31,7 @@ Friend Class DatabaseScriptManager
 	'/////////////////////////////////////////////////////////////////////////////////////
 	'Repository
 	'---------------------------------------
-	Friend Function ReadRepositoryDefinition(ByRef definition As RepositoryDefinitionStructure, ByRef message As String) As Integer
+	Friend Function PrepareRepository(ByRef definition As RepositoryDefinitionStructure, ByRef message As String) As Integer
 		' The repository methods use only _repositoryPath, and the connection and script methods
 		' use only _connectionPath, so an instance built for one kind passes the other kind's
 		' handlers a path it never set.
@@ -39,9 +39,9 @@ Friend Class DatabaseScriptManager
 		Return repository.PrepareRepository(definition, message)
 	End Function
 
-	Friend Function FindRepositoryDefinition(name As String, ByRef definition As RepositoryDefinitionStructure, ByRef message As String) As Integer
+	Friend Function CompactDatabase(connectionString As String, ByRef definition As RepositoryDefinitionStructure, ByRef message As String) As Integer
 		Dim repository As New RepositoryDatabase(_repositoryPath)
-		Return repository.CompactDatabase(name, definition, message)
+		Return repository.CompactDatabase(connectionString, definition, message)
 	End Function
 
 	'/////////////////////////////////////////////////////////////////////////////////////

@@ -26,13 +26,13 @@ Friend Class RepositoryDatabase
 
         ' The creation step returns 0 when the file was created, -2 when the .sdf already exists,
         ' or -1 on failure.
-        output = CreateFRepositorytSQLCE(pRepositoryDefinition, pErrorMessage)
+        output = CreateRepositoryDatabase(pRepositoryDefinition, pErrorMessage)
 
         ' Scripts run only after a fresh file is created, and their result becomes the return
         ' value. On -2 or -1, control falls through to the deletion below, and that code is
         ' returned unless the delete throws.
         If output > -1 Then
-            output = CheckDirectoryStructure(pRepositoryDefinition, pErrorMessage)
+            output = RunRepositoryScripts(pRepositoryDefinition, pErrorMessage)
             Return output
         End If
 
@@ -154,7 +154,7 @@ Friend Class RepositoryDatabase
     ''' Returns 0 when created, -1 on failure with pErrorMessage set, and -2 when the file already
     ''' exists. In the -2 case nothing is touched and pErrorMessage is not set.
     ''' </summary>
-    Private Function CreateFRepositorytSQLCE(ByRef pRepositoryDefinition As Structures.RepositoryDefinitionStructure,
+    Private Function CreateRepositoryDatabase(ByRef pRepositoryDefinition As Structures.RepositoryDefinitionStructure,
                                              ByRef pErrorMessage As String) As Integer
         Dim output As Integer
         Dim connectionString As String = ""
@@ -213,7 +213,7 @@ Friend Class RepositoryDatabase
         Return 0
     End Function
 
-    Private Function CheckDirectoryStructure(ByVal pRepositoryDefinition As Structures.RepositoryDefinitionStructure,
+    Private Function RunRepositoryScripts(ByVal pRepositoryDefinition As Structures.RepositoryDefinitionStructure,
                                              ByRef pErrorMessage As String) As Integer
         Dim repositoryList = New ArrayList
 

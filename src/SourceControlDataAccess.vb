@@ -114,17 +114,17 @@ Friend Class SourceControlDataAccess
         Return oCreator.ListRepositories(list, errorMessage)
     End Function
 
-    Public Function ResolveRepositoryPath(ByVal repository As RepositoryDefinitionStructure, ByRef errorMessage As String) As Integer
+    Public Function CreateRepository(ByVal repository As RepositoryDefinitionStructure, ByRef errorMessage As String) As Integer
         Dim oCreator As New RepositoryCreator(m_RepositoryConnectionString)
         Return oCreator.CreateRepository(repository, errorMessage)
     End Function
 
-    Public Function CheckRepositoryPath(ByVal repository As RepositoryDefinitionStructure, ByRef errorMessage As String) As Integer
+    Public Function UpdateRepository(ByVal repository As RepositoryDefinitionStructure, ByRef errorMessage As String) As Integer
         Dim oCreator As New RepositoryCreator(m_RepositoryConnectionString)
         Return oCreator.UpdateRepository(repository, errorMessage)
     End Function
 
-    Public Function GetRepositoryPathById(ByVal id As Integer, ByRef errorMessage As String) As Integer
+    Public Function DeleteRepository(ByVal id As Integer, ByRef errorMessage As String) As Integer
         Dim oCreator As New RepositoryCreator(m_RepositoryConnectionString)
         Return oCreator.DeleteRepository(id, errorMessage)
     End Function
@@ -133,14 +133,14 @@ Friend Class SourceControlDataAccess
     ''' The script manager is built with the 18610 type and the repository string, matching the
     ''' pairing the first constructor uses.
     ''' </summary>
-    Public Function SaveRepositoryRecord(ByRef repository As RepositoryDefinitionStructure, ByRef errorMessage As String) As Integer
+    Public Function PrepareRepository(ByRef repository As RepositoryDefinitionStructure, ByRef errorMessage As String) As Integer
         Dim oManager As New DatabaseScriptManager(StringResolver.GetString(18610), m_RepositoryConnectionString)
-        Return oManager.ReadRepositoryDefinition(repository, errorMessage)
+        Return oManager.PrepareRepository(repository, errorMessage)
     End Function
 
-    Public Function FindRepositoryByName(ByVal name As String, ByRef repository As RepositoryDefinitionStructure, ByRef errorMessage As String) As Integer
+    Public Function CompactRepository(ByVal connectionString As String, ByRef repository As RepositoryDefinitionStructure, ByRef errorMessage As String) As Integer
         Dim oManager As New DatabaseScriptManager(StringResolver.GetString(18610), m_RepositoryConnectionString)
-        Return oManager.FindRepositoryDefinition(name, repository, errorMessage)
+        Return oManager.CompactDatabase(connectionString, repository, errorMessage)
     End Function
 
     Public Function GetRepositoryKey(ByVal value1 As String, ByVal value2 As String, ByRef result As String) As Integer

@@ -601,7 +601,7 @@ Partial Public Class RepositoryManagementPage
         oDataAccess = New SourceControlDataAccess(StringResolver.GetString(18610), _strEncryptionPassword)
         p_conSourceControlRepositoryStructure.REPOSITORY_DIRECTORY_PATH = oSettingsStore.Password.Trim
 
-        Return oDataAccess.SaveRepositoryRecord(p_conSourceControlRepositoryStructure, strErrorMessage)
+        Return oDataAccess.PrepareRepository(p_conSourceControlRepositoryStructure, strErrorMessage)
     End Function
 
     Private Function UpdateRepositoryDefinition(ByRef p_conSourceControlRepositoryStructure As RepositoryDefinitionStructure) As Integer
@@ -620,7 +620,7 @@ Partial Public Class RepositoryManagementPage
             Return -1
         End If
 
-        Return oDataAccess.FindRepositoryByName(conExistingRepository.REPOSITORY_CONNECTION_STRING, p_conSourceControlRepositoryStructure, strErrorMessage)
+        Return oDataAccess.CompactRepository(conExistingRepository.REPOSITORY_CONNECTION_STRING, p_conSourceControlRepositoryStructure, strErrorMessage)
     End Function
 
     Private Function DeleteRepository(ByRef p_strRepositoryName As String) As Integer
@@ -663,7 +663,7 @@ Partial Public Class RepositoryManagementPage
         Dim strErrorMessage As String = ""
 
         oDataAccess = New SourceControlDataAccess(StringResolver.GetString(18610), _strEncryptionPassword)
-        Return oDataAccess.ResolveRepositoryPath(p_conSourceControlRepositoryStructure, strErrorMessage)
+        Return oDataAccess.CreateRepository(p_conSourceControlRepositoryStructure, strErrorMessage)
     End Function
 
     Private Function ChangeUserRepositoryPassword(ByVal p_conSourceControlRepositoryStructure As RepositoryDefinitionStructure) As Integer
@@ -672,7 +672,7 @@ Partial Public Class RepositoryManagementPage
         Dim strErrorMessage As String = ""
 
         oDataAccess = New SourceControlDataAccess(StringResolver.GetString(18610), _strEncryptionPassword)
-        Return oDataAccess.CheckRepositoryPath(p_conSourceControlRepositoryStructure, strErrorMessage)
+        Return oDataAccess.UpdateRepository(p_conSourceControlRepositoryStructure, strErrorMessage)
     End Function
 
     Private Function DeleteUserRepository(ByVal p_intKey As Integer) As Integer
@@ -681,7 +681,7 @@ Partial Public Class RepositoryManagementPage
         Dim strErrorMessage As String = ""
 
         oDataAccess = New SourceControlDataAccess(StringResolver.GetString(18610), _strEncryptionPassword)
-        Return oDataAccess.GetRepositoryPathById(p_intKey, strErrorMessage)
+        Return oDataAccess.DeleteRepository(p_intKey, strErrorMessage)
     End Function
 
     ''' <summary>
