@@ -210,35 +210,35 @@ Friend Class RepositoryCreator
         objValue.Size = 150
         ' Each string field is trimmed here, outside the Try, so a field left as Nothing throws to
         ' the caller instead of being logged.
-        objValue.Value = CType(objSourceControlRepository.REPOSITORY_NAME.Trim, String)
+        objValue.Value = objSourceControlRepository.REPOSITORY_NAME.Trim
         objArguments.Add(objValue)
 
         objValue2 = New QueryParameter
         objValue2.DataType = SqlDbType.NVarChar
         objValue2.ParameterName = ksSQL_IdentifierOrKeyword_Column_REPOSITORY_DESCRIPTION
         objValue2.Size = 200
-        objValue2.Value = CType(objSourceControlRepository.REPOSITORY_DESCRIPTION.Trim, String)
+        objValue2.Value = objSourceControlRepository.REPOSITORY_DESCRIPTION.Trim
         objArguments.Add(objValue2)
 
         objValue4 = New QueryParameter
         objValue4.DataType = SqlDbType.NVarChar
         objValue4.ParameterName = ksSQL_IdentifierOrKeyword_Column_REPOSITORY_DIRECTORY_PATH 'Varchar(500)
         objValue4.Size = 500
-        objValue4.Value = CType(objSourceControlRepository.REPOSITORY_DIRECTORY_PATH.Trim, String)
+        objValue4.Value = objSourceControlRepository.REPOSITORY_DIRECTORY_PATH.Trim
         objArguments.Add(objValue4)
 
         objValue3 = New QueryParameter
         objValue3.DataType = SqlDbType.NVarChar
         objValue3.ParameterName = ksSQL_IdentifierOrKeyword_Column_REPOSITORY_PASSWORD  'Varchar(50)
         objValue3.Size = 50
-        objValue3.Value = CType(objSourceControlRepository.REPOSITORY_PASSWORD.Trim, String)
+        objValue3.Value = objSourceControlRepository.REPOSITORY_PASSWORD.Trim
         objArguments.Add(objValue3)
 
         objValue5 = New QueryParameter
         objValue5.DataType = SqlDbType.NVarChar
         objValue5.ParameterName = ksSQL_IdentifierOrKeyword_Column_REPOSITORY_CONNECTION_STRING 'Varchar(1000) 
         objValue5.Size = 1000
-        objValue5.Value = CType(objSourceControlRepository.REPOSITORY_CONNECTION_STRING.Trim, String)
+        objValue5.Value = objSourceControlRepository.REPOSITORY_CONNECTION_STRING.Trim
         objArguments.Add(objValue5)
 
         Try
@@ -297,21 +297,21 @@ Friend Class RepositoryCreator
         objStoredProcParam2.DataType = SqlDbType.NVarChar
         objStoredProcParam2.ParameterName = ksSQL_IdentifierOrKeyword_Column_REPOSITORY_DESCRIPTION                                             'Varchar(200)
         objStoredProcParam2.Size = 200
-        objStoredProcParam2.Value = CType(objSourceControlRepository.REPOSITORY_DESCRIPTION.Trim, String)
+        objStoredProcParam2.Value = objSourceControlRepository.REPOSITORY_DESCRIPTION.Trim
         objStoredProcParams.Add(objStoredProcParam2)
 
         objStoredProcParam3 = New QueryParameter
         objStoredProcParam3.DataType = SqlDbType.NVarChar
         objStoredProcParam3.ParameterName = ksSQL_IdentifierOrKeyword_Column_REPOSITORY_PASSWORD                                                'Varchar(50)
         objStoredProcParam3.Size = 50
-        objStoredProcParam3.Value = CType(objSourceControlRepository.REPOSITORY_PASSWORD.Trim, String)
+        objStoredProcParam3.Value = objSourceControlRepository.REPOSITORY_PASSWORD.Trim
         objStoredProcParams.Add(objStoredProcParam3)
 
         objStoredProcParam5 = New QueryParameter
         objStoredProcParam5.DataType = SqlDbType.NVarChar
         objStoredProcParam5.ParameterName = ksSQL_IdentifierOrKeyword_Column_REPOSITORY_CONNECTION_STRING
         objStoredProcParam5.Size = 1000
-        objStoredProcParam5.Value = CType(objSourceControlRepository.REPOSITORY_CONNECTION_STRING.Trim, String)
+        objStoredProcParam5.Value = objSourceControlRepository.REPOSITORY_CONNECTION_STRING.Trim
         objStoredProcParams.Add(objStoredProcParam5)
 
         ' The key is added last but bound by its own @ name in the WHERE clause.
