@@ -13,7 +13,7 @@ Friend Class RepositoryCreator
     ''' Passed unchanged to every data-access call and to the message log, so all queries and log
     ''' entries use the same database.
     ''' </summary>
-    Private mDBServerIPAddress As String = ""
+    Private mConnectionString As String = ""
 
     ' The repositories table of the application database (Data/ApplicationDatabase.sql), its
     ' columns, and the extension of each repository's own database file.
@@ -28,8 +28,8 @@ Friend Class RepositoryCreator
 #End Region
 
 #Region "Constructors / Destructors"
-    Friend Sub New(ByVal strDBServerIPAddress As String)
-        mDBServerIPAddress = strDBServerIPAddress
+    Friend Sub New(ByVal strConnectionString As String)
+        mConnectionString = strConnectionString
     End Sub
 #End Region
 
@@ -46,7 +46,7 @@ Friend Class RepositoryCreator
         Dim _aclsData As New SqlCeDataAccess
         Dim strcSourceControlRepository As New Structures.RepositoryDefinitionStructure
         Dim objStoredProcParam As QueryParameter
-        Dim datDataTable As SqlServerCe.SqlCeDataReader = Nothing
+        Dim reader As SqlServerCe.SqlCeDataReader = Nothing
 
         ' Fields are read back by column name, not position, so the order of this SELECT list can
         ' change without breaking the reads below.
@@ -69,19 +69,19 @@ Friend Class RepositoryCreator
         Try
             ' The key is bound as the @KEY parameter, so intKEY never becomes part of the SQL
             ' text.
-            datDataTable = _aclsData.QueryReaderWithParameters(mDBServerIPAddress, strSQL.ToString.Trim, objStoredProcParams)
+            reader = _aclsData.QueryReaderWithParameters(mConnectionString, strSQL.ToString.Trim, objStoredProcParams)
 
-            With datDataTable
+            With reader
                 ' Each row overwrites the same structure, so if several rows shared a key, the
                 ' last one read would win.
                 Do While .Read
                     With strcSourceControlRepository
-                        .KEY = Convert.ToInt32(datDataTable.Item("KEY").ToString.Trim)
-                        .REPOSITORY_NAME = datDataTable.Item("REPOSITORY_NAME").ToString.Trim
-                        .REPOSITORY_DESCRIPTION = datDataTable.Item("REPOSITORY_DESCRIPTION").ToString.Trim
-                        .REPOSITORY_DIRECTORY_PATH = datDataTable.Item("REPOSITORY_DIRECTORY_PATH").ToString.Trim
-                        .REPOSITORY_PASSWORD = datDataTable.Item("REPOSITORY_PASSWORD").ToString.Trim
-                        .REPOSITORY_CONNECTION_STRING = datDataTable.Item("REPOSITORY_CONNECTION_STRING").ToString.Trim
+                        .KEY = Convert.ToInt32(reader.Item("KEY").ToString.Trim)
+                        .REPOSITORY_NAME = reader.Item("REPOSITORY_NAME").ToString.Trim
+                        .REPOSITORY_DESCRIPTION = reader.Item("REPOSITORY_DESCRIPTION").ToString.Trim
+                        .REPOSITORY_DIRECTORY_PATH = reader.Item("REPOSITORY_DIRECTORY_PATH").ToString.Trim
+                        .REPOSITORY_PASSWORD = reader.Item("REPOSITORY_PASSWORD").ToString.Trim
+                        .REPOSITORY_CONNECTION_STRING = reader.Item("REPOSITORY_CONNECTION_STRING").ToString.Trim
                     End With
                 Loop
                 sourceControlRepository = strcSourceControlRepository
@@ -92,9 +92,9 @@ Friend Class RepositoryCreator
             Return objReturnValue.Count
 
         Catch ex As Exception
-            If datDataTable IsNot Nothing Then
-                datDataTable.Close()
-                datDataTable.Dispose()
+            If reader IsNot Nothing Then
+                reader.Close()
+                reader.Dispose()
             End If
             ' Logged under the name getAllSourceControlRepositories, which is what to search for
             ' in the message log.
@@ -113,7 +113,7 @@ Friend Class RepositoryCreator
         Dim arrSourceControlRepositoryList As New ArrayList
         Dim strcSourceControlRepository As Structures.RepositoryDefinitionStructure
         Dim _aclsData As New SqlCeDataAccess
-        Dim datDataTable As SqlServerCe.SqlCeDataReader = Nothing
+        Dim reader As SqlServerCe.SqlCeDataReader = Nothing
 
         strSQL.Append("SELECT KEY, ")                                                 'Column 00
         strSQL.Append("REPOSITORY_DESCRIPTION, ")                                     'Column 01
@@ -125,20 +125,20 @@ Friend Class RepositoryCreator
         strSQL.Append("ORDER BY REPOSITORY_NAME ASC")
 
         Try
-            datDataTable = _aclsData.QueryReader(mDBServerIPAddress, strSQL.ToString.Trim)
+            reader = _aclsData.QueryReader(mConnectionString, strSQL.ToString.Trim)
 
-            With datDataTable
+            With reader
                 Do While .Read
                     ' A fresh structure per row keeps values from one row from carrying into the
                     ' next.
                     strcSourceControlRepository = New Structures.RepositoryDefinitionStructure
                     With strcSourceControlRepository
-                        .KEY = Convert.ToInt32(datDataTable.Item("KEY").ToString.Trim)
-                        .REPOSITORY_NAME = datDataTable.Item("REPOSITORY_NAME").ToString.Trim
-                        .REPOSITORY_DESCRIPTION = datDataTable.Item("REPOSITORY_DESCRIPTION").ToString.Trim
-                        .REPOSITORY_DIRECTORY_PATH = datDataTable.Item("REPOSITORY_DIRECTORY_PATH").ToString.Trim
-                        .REPOSITORY_PASSWORD = datDataTable.Item("REPOSITORY_PASSWORD").ToString.Trim
-                        .REPOSITORY_CONNECTION_STRING = datDataTable.Item("REPOSITORY_CONNECTION_STRING").ToString.Trim
+                        .KEY = Convert.ToInt32(reader.Item("KEY").ToString.Trim)
+                        .REPOSITORY_NAME = reader.Item("REPOSITORY_NAME").ToString.Trim
+                        .REPOSITORY_DESCRIPTION = reader.Item("REPOSITORY_DESCRIPTION").ToString.Trim
+                        .REPOSITORY_DIRECTORY_PATH = reader.Item("REPOSITORY_DIRECTORY_PATH").ToString.Trim
+                        .REPOSITORY_PASSWORD = reader.Item("REPOSITORY_PASSWORD").ToString.Trim
+                        .REPOSITORY_CONNECTION_STRING = reader.Item("REPOSITORY_CONNECTION_STRING").ToString.Trim
                     End With
                     arrSourceControlRepositoryList.Add(strcSourceControlRepository)
                 Loop
@@ -152,9 +152,9 @@ Friend Class RepositoryCreator
             Return arrSourceControlRepositoryList.Count
 
         Catch ex As Exception
-            If datDataTable IsNot Nothing Then
-                datDataTable.Close()
-                datDataTable.Dispose()
+            If reader IsNot Nothing Then
+                reader.Close()
+                reader.Dispose()
             End If
             ' Logged under the name listAllSourceControlRepositories.
             logError("Exception", "General", "SourceControl.Repository", "listAllSourceControlRepositories", ex.Message, ex.StackTrace)
@@ -242,7 +242,7 @@ Friend Class RepositoryCreator
         objArguments.Add(objValue5)
 
         Try
-            intReturnCode = _aclsData.ExecuteWithParameters(mDBServerIPAddress, strSQL.ToString, objArguments)
+            intReturnCode = _aclsData.ExecuteWithParameters(mConnectionString, strSQL.ToString, objArguments)
 
         Catch ex As Exception
             ' Removes a database file left over for this repository when the insert fails. The
@@ -322,7 +322,7 @@ Friend Class RepositoryCreator
         objStoredProcParams.Add(objStoredProcParam)
 
         Try
-            intReturnValue = _aclsData.ExecuteWithParameters(mDBServerIPAddress, strSQL.ToString, objStoredProcParams)
+            intReturnValue = _aclsData.ExecuteWithParameters(mConnectionString, strSQL.ToString, objStoredProcParams)
 
         Catch ex As Exception
             logError("Exception", "General", "SourceControl.Repository", "modify", ex.Message, ex.StackTrace)
@@ -359,7 +359,7 @@ Friend Class RepositoryCreator
         objStoredProcParams.Add(objStoredProcParam)
 
         Try
-            _aclsData.ExecuteWithParameters(mDBServerIPAddress, strSQL.ToString, objStoredProcParams)
+            _aclsData.ExecuteWithParameters(mConnectionString, strSQL.ToString, objStoredProcParams)
 
         Catch ex As Exception
             logError("Exception", "General", "SourceControl.Repository", "delete", ex.Message, ex.StackTrace)
@@ -379,7 +379,7 @@ Friend Class RepositoryCreator
     ''' </summary>
     Private Function logError(ByVal strMessageTypeCode As String, ByVal strGenericMessage As String, ByVal strModuleName As String, ByVal strModuleMethod As String, ByVal strExceptionMessage As String, ByVal strExceptionStackTrace As String) As Integer
         Dim strcMessageLog As Structures.MessageLog.MessageLogStruct
-        Dim objMessageLog As New MessageLogRepository(mDBServerIPAddress)
+        Dim objMessageLog As New MessageLogRepository(mConnectionString)
 
         strcMessageLog = New Structures.MessageLog.MessageLogStruct
         With strcMessageLog

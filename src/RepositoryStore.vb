@@ -79,7 +79,7 @@ Friend Class RepositoryStore
 		Dim sql As System.Text.StringBuilder
 		Dim definitionList As ArrayList
 		Dim arrayList As ArrayList
-		Dim sqlDataCoreReader As SqlCeDataAccess
+		Dim dataAccess As SqlCeDataAccess
 		Dim repositoryDefinition As TextPair
 		Dim sqlCoreReader As SqlCeDataReader = Nothing
 		Dim tableState As Int32
@@ -87,7 +87,7 @@ Friend Class RepositoryStore
 		sql = New StringBuilder
 		definitionList = New ArrayList
 		arrayList = New ArrayList
-		sqlDataCoreReader = New SqlCeDataAccess
+		dataAccess = New SqlCeDataAccess
 		repositoryDefinition = New TextPair
 		' The table is checked first so that an empty table gets its default row before it is
 		' listed.
@@ -101,7 +101,7 @@ Friend Class RepositoryStore
 		' queries.
 		sql.Append(StringResolver.GetString(4504))
 		Try
-			sqlCoreReader = sqlDataCoreReader.QueryReader(Me._connectionString, sql.ToString().Trim())
+			sqlCoreReader = dataAccess.QueryReader(Me._connectionString, sql.ToString().Trim())
 			While (sqlCoreReader.Read())
 				' A new TextPair is made for each row so that list entries do not share one
 				' instance.
