@@ -29,10 +29,13 @@ Friend Class RepositoryDatabase
         output = CreateRepositoryDatabase(pRepositoryDefinition, pErrorMessage)
 
         ' Scripts run only after a fresh file is created, and their result becomes the return
-        ' value. On -2 or -1, control falls through to the deletion below, and that code is
-        ' returned unless the delete throws.
+        ' value. On -2 the existing file is another repository's and is left as it is. On -1,
+        ' control falls through to the deletion below, and that code is returned unless the
+        ' delete throws.
         If output > -1 Then
             output = RunRepositoryScripts(pRepositoryDefinition, pErrorMessage)
+            Return output
+        ElseIf output = -2 Then
             Return output
         End If
 

@@ -75,4 +75,17 @@ Public Class DataAccessTests
         Assert.Equal("Zeta", DirectCast(list(0), RepositoryDefinitionStructure).REPOSITORY_NAME)
     End Sub
 
+    <Fact>
+    Public Sub PreparingARepositoryWhoseFileExistsKeepsThatFile()
+        Dim db As New TestDatabase()
+        Dim message As String = ""
+        Dim existing As RepositoryDefinitionStructure = Definition(db, "Kept", "existing")
+        existing.REPOSITORY_DIRECTORY_PATH = db.Folder & "\"
+        Dim file As String = existing.REPOSITORY_DIRECTORY_PATH & "Kept.sdf"
+        IO.File.WriteAllText(file, "stored scripts")
+
+        Assert.Equal(-2, New RepositoryDatabase(db.ConnectionString).PrepareRepository(existing, message))
+        Assert.Equal("stored scripts", IO.File.ReadAllText(file))
+    End Sub
+
 End Class
