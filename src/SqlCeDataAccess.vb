@@ -26,7 +26,8 @@ Class SqlCeDataAccess
 
     ''' <summary>
     ''' The caller must close the returned reader. CommandBehavior.CloseConnection then closes the
-    ''' connection opened here, which is not kept anywhere else.
+    ''' connection opened here, which is not kept anywhere else. If the query fails, the connection
+    ''' is closed before the exception leaves.
     ''' </summary>
     Public Function QueryReader(ByVal pDBPath As String, ByVal pSQL As String) As SqlCeDataReader
         Dim vrtn As SqlCeDataReader = Nothing
@@ -50,6 +51,10 @@ Class SqlCeDataAccess
         Finally
             If vcommand IsNot Nothing Then
                 vcommand.Dispose()
+            End If
+            ' When no reader was returned, nothing else owns the connection, so it is closed here.
+            If vrtn Is Nothing AndAlso vconn IsNot Nothing Then
+                vconn.Close()
             End If
         End Try
 
@@ -103,6 +108,10 @@ Class SqlCeDataAccess
         Finally
             If vcommand IsNot Nothing Then
                 vcommand.Dispose()
+            End If
+            ' When no reader was returned, nothing else owns the connection, so it is closed here.
+            If vrtn Is Nothing AndAlso vconn IsNot Nothing Then
+                vconn.Close()
             End If
         End Try
 
